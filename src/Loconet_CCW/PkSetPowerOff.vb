@@ -1,0 +1,118 @@
+Option Explicit On 
+Option Strict On
+
+Imports RRAutoLib.Loconet
+
+Namespace Loconet_CCW
+''' <summary>
+''' Creatable from COM for sending, and also built by LoconetService around each received power-off
+''' packet.
+''' </summary>
+<ComClass(PkSetPowerOff.ClassId, PkSetPowerOff.InterfaceId, PkSetPowerOff.EventsId)> _
+Public NotInheritable Class PkSetPowerOff
+  Implements IPacket
+
+#Region " COM GUIDs "
+  ' These  GUIDs provide the COM identity for this class 
+  ' and its COM interfaces. If you change them, existing 
+  ' clients will no longer be able to access the class.
+  Public Const ClassId As String = "3F185E6F-CB47-4ae3-9B94-07B62E414AF3"
+  Public Const InterfaceId As String = "50D13759-6A72-4c0c-B166-1B1C8A363041"
+  Public Const EventsId As String = "F14CA39E-180A-49d0-A45B-6769F532277D"
+#End Region
+
+#Region " Local Variables "
+
+  Private _objWrappedClass As Packet
+
+#End Region
+
+#Region " Construction Code "
+#End Region
+
+#Region " Local Properties and Methods "
+
+  ' ID of this packet.
+  Public ReadOnly Property ID() As String
+    Get
+      ' Converted to a string, so COM clients get plain text whatever type ID has.
+      Return _objWrappedClass.ID.ToString()
+    End Get
+  End Property
+
+  ' ID of the packet that caused the LACK of this packet to be sent.
+  Public ReadOnly Property ReqID() As String
+    Get
+      Return _objWrappedClass.ReqID.ToString
+    End Get
+  End Property
+
+  ' OpCode of this packet.
+  Public ReadOnly Property OpCode() As OpCodes
+    Get
+      Return _objWrappedClass.OpCode
+    End Get
+  End Property
+
+  ' Read only Property: Description.
+  Public ReadOnly Property Description() As String
+    Get
+      Return _objWrappedClass.Description
+    End Get
+  End Property
+
+  ' Read only Property: ParmsDesc.
+  Public ReadOnly Property ParmsDesc() As String
+    Get
+      Return _objWrappedClass.ParmsDesc
+    End Get
+  End Property
+
+  ' Returns the raw bytes of this packet.
+  Public ReadOnly Property Bytes() As Byte()
+    Get
+      Return _objWrappedClass.Bytes
+    End Get
+  End Property
+
+  ' Returns the bytes of this packet formatted as a string.
+Public Function BytesToString(ByVal blnInHex As Boolean) As String
+    Return _objWrappedClass.BytesToString(blnInHex)
+  End Function
+
+  ' Creates a new object that is a copy of the current instance.
+Public Function Clone() As Object
+    ' The result is the wrapped packet's own clone, not a PkSetPowerOff wrapper.
+    Return _objWrappedClass.Clone
+  End Function
+
+#End Region
+
+#Region " Generic Methods "
+
+  ' Default constructor.
+Public Sub New()
+    ' COM can only create this class through a public parameterless constructor. It starts a new
+    ' packet for sending.
+    _objWrappedClass = New Loconet.PkSetPowerOff
+  End Sub
+
+  ' Property: WrappedClass. Gets access to the Loconet class wrapped with this CCW-Safe interface.
+  Friend ReadOnly Property WrappedClass() As Packet Implements IPacket.WrappedClass
+    Get
+      ' Friend keeps this out of the COM interface. LoconetService uses it to reach the packet it
+      ' transmits.
+      Return _objWrappedClass
+    End Get
+  End Property
+
+  ' Constructs a CCW-safe wrapper class, given an existing Loconet class.
+Friend Sub New(ByVal objPacket As Loconet.PkSetPowerOff)
+    ' Wraps a received packet by reference. Nothing is copied.
+    _objWrappedClass = objPacket
+  End Sub
+
+#End Region
+
+End Class
+End Namespace

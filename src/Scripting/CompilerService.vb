@@ -1,0 +1,282 @@
+Imports System.Threading
+Imports RRAutoLib.Loconet
+Imports RRAutoLib.CTC
+
+Namespace Scripting
+Partial Public Module CompilerService
+	#Region " Helper Classes "
+	
+    ''' <summary>
+    ''' Describes one compile error. A null Location means ParseMarker has not yet assigned the
+    ''' error to a marked region.
+    ''' </summary>
+    Public Class ScriptError
+		
+		Public Property CodeType As String
+		Public Property Location As String
+		''' <summary>
+		''' This starts as a line in the generated source. For user-script errors ParseMarker
+		''' changes it to a line within that script.
+		''' </summary>
+		Public Property Line As Integer
+		Public Property Column As Integer
+		Public Property ErrorText As String
+		
+	End Class
+	
+	#End Region
+	 
+    #Region " Code Generator "
+
+    ''' <summary>
+    ''' Every region is bracketed by a pair of identical '•Name comment lines. ParseMarker depends
+    ''' on these pairs to trace generated lines back to their source.
+    ''' </summary>
+    Public Function GenerateCode() As String
+
+        Dim strScriptCode As String
+
+        ' This first marker opens the outermost region. Errors in the generated header are
+        ' reported under it.
+        strScriptCode += $"'•Assembly{vbCrLf}" _
+                     & $"Option Strict Off{vbCrLf}" _
+                     & $"Option Explicit On{vbCrLf}" _
+                     & $"Option Infer On{vbCrLf}" _
+                     & $"{vbCrLf}" _
+                     & $"Imports Microsoft.VisualBasic{vbCrLf}" _
+                     & $"Imports System{vbCrLf}" _
+                     & $"Imports System.Collections{vbCrLf}" _
+                     & $"Imports System.Collections.Generic{vbCrLf}" _
+                     & $"Imports System.Threading{vbCrLf}" _
+                     & $"Imports System.Threading.Tasks{vbCrLf}" _
+                     & $"Imports System.Linq{vbCrLf}" _
+                     & $"Imports RRAutoLib.Loconet{vbCrLf}" _
+                     & $"Imports RRAutoLib.CTC{vbCrLf}" _
+                     & $"Imports RRAutoLib.Scripting{vbCrLf}" _
+                     & $"{vbCrLf}" _
+                     & $"Namespace CompiledUserScript{vbCrLf}"
+
+        '------------------------------------------------------------------------------------------
+
+        strScriptCode += $"{vbCrLf}" _
+                     & $"    '•EventScriptsModule{vbCrLf}" _
+                     & $"    Public Module EventScripts{vbCrLf}"
+
+        Dim strScriptLines() As String
+
+        ' Only enabled scripts are emitted, so a disabled script can never cause a compile error.
+        For Each objScript As EventScript In CtcService.EventScripts.Where(Function(s) s.Enabled)
+
+            ' The "N" format writes the ID as 32 hex digits with no hyphens. That keeps the marker
+            ' to exactly one "-" for ParseMarker's split. The leading underscore is needed because
+            ' a digit cannot start an identifier.
+            strScriptCode += $"{vbCrLf}" _
+                          & $"        '•EventScriptMethod-{objScript.ID.ToString("N")}{vbCrLf}" _
+                          & $"        Public Async Function _{objScript.ID.ToString("N")}(e As ScriptEventArgs) As Task{vbCrLf}" _
+                          & $"            '•EventScriptUserCode-{objScript.ID.ToString("N")}{vbCrLf}"
+
+            ' In VB an empty string compares equal to Nothing, so empty scripts are skipped too.
+            If objScript.Script <> Nothing Then
+                ' Each user line becomes exactly one generated line. This one-to-one mapping is
+                ' what makes the line subtraction in ParseMarker correct.
+                strScriptLines = objScript.Script.Split(ControlChars.Lf)
+                For Each strScriptLine As String In strScriptLines
+                    strScriptCode += $"            {strScriptLine}{vbCrLf}"
+                Next
+            End If
+
+            strScriptCode += $"            '•EventScriptUserCode-{objScript.ID.ToString("N")}{vbCrLf}" _
+                          & $"        End Function{vbCrLf}" _
+                          & $"        '•EventScriptMethod-{objScript.ID.ToString("N")}{vbCrLf}"
+
+        Next
+
+        strScriptCode += $"{vbCrLf}" _
+                     & $"    End Module{vbCrLf}" _
+                     & $"    '•EventScriptsModule{vbCrLf}"
+
+        '------------------------------------------------------------------------------------------
+
+        strScriptCode += $"{vbCrLf}" _
+                     & $"    '•StepScriptsModule{vbCrLf}" _
+                     & $"    Public Module StepScripts{vbCrLf}"
+
+        For Each objScript As StepScript In CtcService.StepScripts.Where(Function(s) s.Enabled)
+
+            strScriptCode += $"{vbCrLf}" _
+                          & $"        '•StepScriptMethod-{objScript.ID.ToString("N")}{vbCrLf}" _
+                          & $"        Public Sub _{objScript.ID.ToString("N")}(o as StepScript){vbCrLf}" _
+                          & $"            '•StepScriptUserCode-{objScript.ID.ToString("N")}{vbCrLf}"
+
+            If objScript.Script <> Nothing Then
+                strScriptLines = objScript.Script.Split(ControlChars.Lf)
+                For Each strScriptLine As String In strScriptLines
+                    strScriptCode += $"                {strScriptLine}{vbCrLf}"
+                Next
+            End If
+
+            strScriptCode += $"            '•StepScriptUserCode-{objScript.ID.ToString("N")}{vbCrLf}" _
+                          & $"        End Sub{vbCrLf}" _
+                          & $"        '•StepScriptMethod-{objScript.ID.ToString("N")}{vbCrLf}"
+
+        Next
+
+        strScriptCode += $"{vbCrLf}" _
+                     & $"    End Module{vbCrLf}" _
+                     & $"    '•StepScriptsModule{vbCrLf}"
+
+        '------------------------------------------------------------------------------------------
+
+        strScriptCode += $"{vbCrLf}" _
+                     & $"    '•GlobalScriptsModule{vbCrLf}" _
+                     & $"    Public Module GlobalScripts{vbCrLf}"
+
+        ' Global script text goes straight into the module body, so it must consist of member
+        ' declarations rather than statements.
+        For Each objScript As GlobalScript In CtcService.GlobalScripts.Where(Function(s) s.Enabled)
+
+            strScriptCode += $"{vbCrLf}" _
+                          & $"        '•GlobalScriptUserCode-{objScript.ID.ToString("N")}{vbCrLf}"
+
+            If objScript.Script <> Nothing Then
+                strScriptLines = objScript.Script.Split(ControlChars.Lf)
+                For Each strScriptLine As String In strScriptLines
+                    strScriptCode += $"        {strScriptLine}{vbCrLf}"
+                Next
+            End If
+
+            strScriptCode += $"        '•GlobalScriptUserCode-{objScript.ID.ToString("N")}{vbCrLf}"
+
+        Next
+
+        strScriptCode += $"{vbCrLf}" _
+                     & $"    End Module{vbCrLf}" _
+                     & $"    '•GlobalScriptsModule{vbCrLf}"
+
+        '------------------------------------------------------------------------------------------
+
+        strScriptCode += $"{vbCrLf}" _
+                        & $"End Namespace{vbCrLf}" _
+                        & $"'•Assembly"
+
+        Return strScriptCode
+
+    End Function
+
+    ''' <summary>
+    ''' Call this once per generated line, in order, with a 1-based position. It returns True when
+    ''' the line was a marker for strMarkerName. Errors located above the line are assigned to the
+    ''' region that was innermost just before this marker.
+    ''' </summary>
+    Private Function ParseMarker(straScriptLines As String(), intCurrLinePos As Integer, strMarkerName As String, objMarkers As Stack, objErrors As List(Of ScriptError)) As Boolean
+
+        If straScriptLines(intCurrLinePos - 1).Trim().StartsWith($"'•{strMarkerName}") Then
+
+            ' objMarkers must already hold an item before the first marker, because Peek throws on
+            ' an empty Stack.
+            Dim MarkerItem = objMarkers.Peek
+
+            ' The closing marker has the same text as the opening one. When it matches the open
+            ' context, it ends that region.
+            If MarkerItem.Context = strMarkerName Then
+
+                objMarkers.Pop()
+
+            Else 'Begin Marker
+
+                Dim sMarker As String
+
+                ' Markers without an ID, such as '•Assembly, split into one part and use the bare
+                ' name as their location.
+                Dim straExampleSCodeMarker As String() = straScriptLines(intCurrLinePos - 1).Split(New Char() {"-"c})
+                If straExampleSCodeMarker.Count = 2 Then
+
+                    Dim gScriptId As Guid = New Guid(straExampleSCodeMarker(1))
+
+                    Dim straScriptType As String
+                    ' For example, "EventScriptUserCode" becomes "EventScript", which gives the
+                    ' location "EventScript: <name>".
+                    If strMarkerName.EndsWith("UserCode") Then
+                        straScriptType = strMarkerName.Replace("UserCode", "")
+                    Else
+                        straScriptType = strMarkerName
+                    End If
+                    Dim straScriptName As String
+                    Select Case True
+                        Case strMarkerName.StartsWith("EventScript") : straScriptName = CtcService.EventScripts(gScriptId).Name
+                        Case strMarkerName.StartsWith("StepScript") : straScriptName = CtcService.StepScripts(gScriptId).Name
+                        Case strMarkerName.StartsWith("GlobalScript") : straScriptName = CtcService.GlobalScripts(gScriptId).Name
+                    End Select
+                    sMarker = $"{straScriptType}: {straScriptName}"
+
+                Else
+                    sMarker = strMarkerName
+                End If
+
+                objMarkers.Push(New With {.Context = strMarkerName, .Location = sMarker, .Line = intCurrLinePos})
+
+            End If
+
+            ' Errors that already have a Location belong to earlier regions and are left
+            ' unchanged.
+            For Each objError As ScriptError In objErrors
+                If objError.Location = Nothing AndAlso objError.Line < intCurrLinePos Then
+                    Dim blnCodeTypeIsUserScript As Boolean = MarkerItem.Context.EndsWith("UserCode")
+                    objError.CodeType = If(blnCodeTypeIsUserScript, "User Script", "Auto Generated")
+                    objError.Location = MarkerItem.Location
+                    If blnCodeTypeIsUserScript Then objError.Line -= MarkerItem.Line
+                End If
+            Next
+
+            Return True
+
+        End If
+
+        Return False
+
+    End Function
+
+	#End Region
+
+    #Region " Code Compiler "
+    Private _objScriptAssembly As Reflection.Assembly
+
+    ''' <summary>
+    ''' Returns Nothing if no assembly is bound, if the method is not found, or if the call fails. A
+    ''' method that itself returns Nothing looks the same.
+    ''' </summary>
+    Friend Function InvokeGlobalMethod(strMethodName As String) As Object
+
+        If _objScriptAssembly IsNot Nothing Then
+            Dim objScriptMethod As Reflection.MethodInfo = _objScriptAssembly.GetType("CompiledUserScript.GlobalScripts").GetMethod(strMethodName)
+            If objScriptMethod IsNot Nothing Then
+                Try
+                    ' This only works for public shared methods with no parameters. Reflection
+                    ' wraps any exception the method throws.
+                    Return objScriptMethod.Invoke(Nothing, Nothing)
+                Catch ex As Exception
+                    ' The inner exception holds the script's own error, not the reflection
+                    ' wrapper.
+                    CtcService.PostMessage(CtcService.MessageCat.Exception, $"Runtime error occurred in {strMethodName}(): {If(ex.InnerException Is Nothing, ex.Message, ex.InnerException.Message)}")
+                End Try
+            End If
+        End If
+
+        Return Nothing
+
+    End Function
+
+    Public ReadOnly Property IsScriptBound As Boolean
+        Get
+            Return _objScriptAssembly IsNot Nothing
+        End Get
+    End Property
+	
+    Public Function ValidateScript() As List(Of ScriptError)
+		Return CompileScript(False)
+	End Function
+	
+	#End Region
+
+End Module
+End Namespace
