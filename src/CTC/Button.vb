@@ -325,14 +325,13 @@ Public NotInheritable Class Button
         Return Task.FromResult(0)
     End Function
 
-    Public ReadOnly Property State As OnOff Implements ISwBrdOperable.State
+    Public ReadOnly Property State As OnOff
         Get
             Return Me._enuState
         End Get
     End Property
 
-    Public Function SetState(enuState As OnOff, Optional sctCancelToken As CancellationToken = Nothing) As Task _
-            Implements ISwBrdOperable.SetState
+    Public Function SetState(enuState As OnOff, Optional sctCancelToken As CancellationToken = Nothing) As Task
 
         If CtcService.IsCurrentThread Then
 
@@ -341,11 +340,11 @@ Public NotInheritable Class Button
         Else
 
             CtcIsStoppedException.Check()
-            Dim nativeTaskSource As New TaskCompletionSource
+            Dim nativeTaskSource As New TaskCompletionSource(Of Boolean)
             CtcService.Execute(
                 Async Sub()
                     Await Me.SetStateOnCtc(enuState, sctCancelToken)
-                    nativeTaskSource.TrySetResult()
+                    nativeTaskSource.TrySetResult(True)
                 End Sub)
             Return nativeTaskSource.Task
 

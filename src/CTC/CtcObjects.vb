@@ -77,7 +77,7 @@ Namespace CTC
         ''' <summary>
         ''' Returns a list of items that contain the passed item.
         ''' </summary>
-        Default Public ReadOnly Property Item(ByVal objTrack As Track) As List(Of Route)
+        Default Public Overloads ReadOnly Property Item(ByVal objTrack As Track) As List(Of Route)
             Get
                 ' A new list is built on each call. It is empty, never Nothing, when no route
                 ' holds the track.
@@ -165,7 +165,7 @@ Namespace CTC
         ''' <summary>
         ''' Returns the Signals found at the given Location.
         ''' </summary>
-        Default Public ReadOnly Property Item(ByVal sctLocation As Location) As List(Of Signal)
+        Default Public Overloads ReadOnly Property Item(ByVal sctLocation As Location) As List(Of Signal)
             Get
                 ' Signals are matched with Equals, so all signals at the same location come back.
                 ' The list is empty when there are none.
@@ -223,7 +223,7 @@ Namespace CTC
         ''' <summary>
         ''' Returns all Labels found on the given location.
         ''' </summary>
-        Default Public ReadOnly Property Item(ByVal sctLocation As Location) As List(Of Label)
+        Default Public Overloads ReadOnly Property Item(ByVal sctLocation As Location) As List(Of Label)
             Get
                 ' Every label at the location is returned, not only the first one.
                 Item = New List(Of Label)
@@ -258,7 +258,7 @@ Namespace CTC
         ''' <summary>
         ''' Returns all Buttons found on the given location.
         ''' </summary>
-        Default Public ReadOnly Property Item(ByVal sctLocation As Location) As List(Of Button)
+        Default Public Overloads ReadOnly Property Item(ByVal sctLocation As Location) As List(Of Button)
             Get
                 ' Every button at the location is returned. The result is a new list on each call.
                 Item = New List(Of Button)

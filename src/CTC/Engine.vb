@@ -29,7 +29,7 @@ Namespace CTC
         ''' object.  
         ''' </summary>
         <ScriptMethod()> _
-        Private Async Function UnbindSlot(blnForce As Boolean) As Task(Of UnbindSlotResult)
+        Public Async Function UnbindSlot(blnForce As Boolean) As Task(Of UnbindSlotResult)
 
             ' When nothing is bound, no packets are sent and no result is set explicitly.
             If IsBound Then
@@ -46,7 +46,7 @@ Namespace CTC
                 ' The steps run in a fixed order: speed 0, then status Idle, then slot move. Each
                 ' step runs only if the previous transmit returned True.
                 If Await CtcService.LoconetService.TxPacket(New PkSetSlotSpeed(_bytSlot, 0, Nothing)) Then
-                    If Await CtcService.LoconetService.TxPacket(New PkStatus(_bytSlot, SlotActivity.Idle, ConsistType.NoConsist, SpeedSteps.Dcc128)) Then
+                    If Await CtcService.LoconetService.TxPacket(New PkSlotStatus(_bytSlot, SlotActivity.Idle, ConsistType.NoConsist, SpeedSteps.Dcc128)) Then
                         Dim objPacket As New PkSlotMove(_bytSlot, 0)
                         Await CtcService.LoconetService.TxPacket(objPacket)
                         ' Only a slot-data reply counts as success. No reply, a long acknowledge

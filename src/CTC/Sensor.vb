@@ -57,7 +57,7 @@ Namespace CTC
         ' State is applied only when a sensor with this ID is already registered in
         ' CtcService.Sensors. Saved state for unknown sensors is ignored.
         If CtcService.Sensors(ID) IsNot Nothing Then
-          _enuState = CType(info.GetValue("State", GetType(Object)), OnOff)
+          CtcService.Sensors(ID)._enuState = CType(info.GetValue("State", GetType(Object)), OnOff)
         End If
       End Select
     End Sub
@@ -258,10 +258,10 @@ Namespace CTC
       If CtcService.IsCurrentThread Then Return SetStateOnCtc(enuState, objPacket, sctCancelToken)
 
       CtcIsStoppedException.Check()
-      Dim objResult As New TaskCompletionSource
+      Dim objResult As New TaskCompletionSource(Of Boolean)
       CtcService.Execute(Async Sub()
                            Await SetStateOnCtc(enuState, objPacket, sctCancelToken)
-                           objResult.TrySetResult()
+                           objResult.TrySetResult(True)
                          End Sub)
       Return objResult.Task
     End Function

@@ -44,7 +44,7 @@ Namespace CTC
             MyBase.New(info, context)
             'Serialization Content Filter
             Select Case CtcService.SerializationContent
-                Case SerializationContent.Configuration
+                Case SerializationContent.Definition
                     ' Items are read only for Configuration content. The key must match the
                     ' "SeqItems" key written in GetObjectData.
                     _objSeqItems = CType(info.GetValue("SeqItems", GetType(Object)), List(Of SeqItem))
@@ -61,7 +61,7 @@ Namespace CTC
             MyBase.Initialize()
             'Serialization Content Filter
             Select Case CtcService.SerializationContent
-                Case SerializationContent.Configuration
+                Case SerializationContent.Definition
                     InitStoredState()
             End Select
         End Sub
@@ -74,7 +74,7 @@ Namespace CTC
             MyBase.GetObjectData(info, context)
             'Serialization Content Filter
             Select Case CtcService.SerializationContent
-                Case SerializationContent.Configuration
+                Case SerializationContent.Definition
                     ' This key is read back by the deserialization constructor. Other content
                     ' modes write no items.
                     info.AddValue("SeqItems", _objSeqItems)

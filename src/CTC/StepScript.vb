@@ -31,7 +31,7 @@ Namespace CTC
       MyBase.New(info, context)
       ' The keys and the condition must match GetObjectData, or stored values are lost or reading
       ' them fails.
-      If CtcService.SerializationContent = SerializationContent.StairwayToHeaven Then
+      If CtcService.SerializationContent = SerializationContent.Definition Then
         _blnEnabled = info.GetBoolean("Enabled")
         _blnLoop = info.GetBoolean("Loop")
         _strScript = info.GetString("Script")
@@ -39,7 +39,7 @@ Namespace CTC
     End Sub
     Friend Overrides Sub Initialize()
       MyBase.Initialize()
-      If CtcService.SerializationContent = SerializationContent.StairwayToHeaven Then
+      If CtcService.SerializationContent = SerializationContent.Definition Then
         InitStoredState()
       End If
     End Sub
@@ -50,7 +50,7 @@ Namespace CTC
       MyBase.GetObjectData(info, context)
       ' Settings are written only for this content kind. Other kinds store only what the base
       ' class writes.
-      If CtcService.SerializationContent = SerializationContent.StairwayToHeaven Then
+      If CtcService.SerializationContent = SerializationContent.Definition Then
         info.AddValue("Enabled", _blnEnabled)
         info.AddValue("Loop", _blnLoop)
         info.AddValue("Script", _strScript)
@@ -426,14 +426,14 @@ Namespace CTC
                       context As Runtime.Serialization.StreamingContext)
       MyBase.New(info, context)
       ' The keys and the condition must match GetObjectData below.
-      If CtcService.SerializationContent = SerializationContent.StairwayToHeaven Then
+      If CtcService.SerializationContent = SerializationContent.Definition Then
         _blnEnabled = info.GetBoolean("Enabled")
         _strScript = info.GetString("Script")
       End If
     End Sub
     Friend Overrides Sub Initialize()
       MyBase.Initialize()
-      If CtcService.SerializationContent = SerializationContent.StairwayToHeaven Then
+      If CtcService.SerializationContent = SerializationContent.Definition Then
         InitStoredState()
       End If
     End Sub
@@ -442,7 +442,7 @@ Namespace CTC
     Protected Overrides Sub GetObjectData(info As Runtime.Serialization.SerializationInfo,
                                           context As Runtime.Serialization.StreamingContext)
       MyBase.GetObjectData(info, context)
-      If CtcService.SerializationContent = SerializationContent.StairwayToHeaven Then
+      If CtcService.SerializationContent = SerializationContent.Definition Then
         info.AddValue("Enabled", _blnEnabled)
         info.AddValue("Script", _strScript)
       End If

@@ -29,6 +29,8 @@ Namespace CTC
         Public Sub New(enuType As TrackType, bytOrientation As Byte)
             Me.New()
             _enuType = enuType
+            ' A turnout type gets its (empty) states list here; the host adds the states to it.
+            If enuType >= TrackType.TurnoutLeft Then _objStates = New PkStatesList With {._objParent = Me}
             ' Going through the property applies the 1–8 range check. The started check is skipped
             ' because a new track is not yet in CtcService.Tracks.
             Orientation = bytOrientation
@@ -67,7 +69,7 @@ Namespace CTC
                     ' If there is no registered track with that ID, or it is plain track, the
                     ' saved state values are dropped without an error.
                     If i IsNot Nothing AndAlso i.IsTurnout Then
-                        i.States._bytActiveState = info.GetByte("CurrentState")
+                        i.States._bytCurrentState = info.GetByte("CurrentState")
                         i.States._enuDisposition = CType(info.GetValue("Disposition", GetType(Object)), PkStatesList.StateDisposition)
                     End If
 
@@ -98,7 +100,7 @@ Namespace CTC
                     ' Only turnouts write state, which matches the reader. Plain track adds no
                     ' keys in State mode.
                     If IsTurnout Then
-                        info.AddValue("CurrentState", _objStates._bytActiveState)
+                        info.AddValue("CurrentState", _objStates._bytCurrentState)
                         ' A change still pending when saved is written as Set, so a restore never
                         ' leaves a turnout waiting for a confirmation that will not come.
                         info.AddValue("Disposition", CByte(If(_objStates._enuDisposition = PkStatesList.StateDisposition.Pending, PkStatesList.StateDisposition.Set, _objStates._enuDisposition)))

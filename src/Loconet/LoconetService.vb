@@ -215,7 +215,7 @@ Namespace Loconet
 
         Private Function TxPacket(ByVal objPacket As Packet, ByVal blnPriority As Boolean, ByVal sctCancelToken As CancellationToken) As Task(Of Boolean)
 
-            Dim objTaskComplSrc As New TaskCompletionSource(Of Boolean)
+            Dim objTaskComplSrc As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
             Dim objCancelReg As CancellationTokenRegistration
 
             ' If the token is already cancelled, this callback runs at once. The

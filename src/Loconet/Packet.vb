@@ -250,7 +250,7 @@ Namespace Loconet
 
 #Region " Events"
 
-  Friend Property OnTxComplete As Action
+  Friend OnTxComplete As Action
 
 #End Region
 

@@ -14,7 +14,7 @@ Namespace Loconet
     End Sub
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.IDLE
+            Return OpCodes.OPC_IDLE
         End Get
     End Property
     Public Overrides ReadOnly Property Description As String
@@ -39,7 +39,7 @@ End Class
     End Sub
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.GPON
+            Return OpCodes.OPC_GPON
         End Get
     End Property
     Public Overrides ReadOnly Property Description As String
@@ -64,7 +64,7 @@ End Class
     End Sub
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.GPOFF
+            Return OpCodes.OPC_GPOFF
         End Get
     End Property
     Public Overrides ReadOnly Property Description As String
@@ -89,7 +89,7 @@ End Class
     End Sub
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.BUSY
+            Return OpCodes.OPC_BUSY
         End Get
     End Property
     ''' <summary>
@@ -104,7 +104,7 @@ End Class
     Public Overrides Function ValidPacketResponse(ByVal objResponsePacket As Packet) As Boolean
         ' AndAlso guards the casts, which run only once the opcode is PEER_XFER. Only a peer
         ' transfer whose source and target fields hold exactly these values counts as the reply.
-        Return objResponsePacket.OpCode = OpCodes.PEER_XFER AndAlso _
+        Return objResponsePacket.OpCode = OpCodes.OPC_PEER_XFER AndAlso _
           (DirectCast(objResponsePacket, PkPeerXfer).SourceID = &H50S And _
           DirectCast(objResponsePacket, PkPeerXfer).TargetHighAdr = &H1S And _
           DirectCast(objResponsePacket, PkPeerXfer).TargetLowAdr = &H50S)
@@ -149,7 +149,7 @@ End Class
 
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.SW_REQ
+            Return OpCodes.OPC_SW_REQ
         End Get
     End Property
 
@@ -169,7 +169,7 @@ End Class
         Set(ByVal Value As SwitchState)
             ' Closed sets bit 5 of byte 2; any other state clears it. Address bits and the key bit
             ' are left alone.
-            If Value = SwitchState.Closed Then
+            If Value = SwitchState.Straight Then
                 Me._bytaBytes(2) = Me._bytaBytes(2) Or &H20S
             Else
                 Me._bytaBytes(2) = Me._bytaBytes(2) And &HDFS
@@ -219,7 +219,7 @@ End Class
     End Sub
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.SW_STATE
+            Return OpCodes.OPC_SW_STATE
         End Get
     End Property
     Public Property [Switch] As UShort
@@ -231,7 +231,7 @@ End Class
         End Set
     End Property
     Public Overrides Function ValidPacketResponse(ByVal objResponsePacket As Packet) As Boolean
-        Return objResponsePacket.OpCode = OpCodes.LONG_ACK
+        Return objResponsePacket.OpCode = OpCodes.OPC_LONG_ACK
     End Function
     Public Overrides ReadOnly Property Description As String
         Get
@@ -264,7 +264,7 @@ End Class
 
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.LOCO_ADR
+            Return OpCodes.OPC_LOCO_ADR
         End Get
     End Property
 
@@ -281,7 +281,7 @@ End Class
 
     Public Overrides Function ValidPacketResponse(ByVal objResponsePacket As Packet) As Boolean
         ' Either a slot read or a long acknowledge ends the wait for a reply.
-        Return objResponsePacket.OpCode = OpCodes.SL_RD_DATA Or objResponsePacket.OpCode = OpCodes.LONG_ACK
+        Return objResponsePacket.OpCode = OpCodes.OPC_SL_RD_DATA Or objResponsePacket.OpCode = OpCodes.OPC_LONG_ACK
     End Function
 
     Public Overrides ReadOnly Property Description As String
@@ -320,7 +320,7 @@ End Class
 
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.LOCO_SPD
+            Return OpCodes.OPC_LOCO_SPD
         End Get
     End Property
 
@@ -384,7 +384,7 @@ End Class
 
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.LOCO_DIRF
+            Return OpCodes.OPC_LOCO_DIRF
         End Get
     End Property
 
@@ -456,7 +456,7 @@ End Class
 
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
-            Return OpCodes.LOCO_SND
+            Return OpCodes.OPC_LOCO_SND
         End Get
     End Property
 
@@ -518,7 +518,7 @@ End Class
     Public Overrides ReadOnly Property OpCode As OpCodes
         Get
             ' Opcode &HA3 has bit 3 clear, so the base reports no reply needed.
-            Return OpCodes.LOCO_F912
+            Return OpCodes.OPC_LOCO_F912
         End Get
     End Property
 

@@ -17,7 +17,7 @@ Namespace Loconet
         ''' 17 = &amp;HC4 and 18 = &amp;HD2.
         ''' </summary>
         Public Shared Async Function ProgramAddress(ByVal in_objLocoNet As LoconetService,
-                                                    ByVal in_objAddress As PkLocoAddress,
+                                                    ByVal in_objAddress As PkSetLocoAdr,
                                                     ByVal in_usAddress As UShort) As Task
             ' The high byte plus &HC0 must fit a byte. An address above 16383 throws
             ' OverflowException here, before anything is sent.

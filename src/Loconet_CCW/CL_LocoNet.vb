@@ -27,31 +27,31 @@ Namespace Loconet_CCW
         ''' <summary>
         ''' ID and ReqID reach COM clients as text through ToString.
         ''' </summary>
-        Public ReadOnly Property ID() As String
+        Public ReadOnly Property ID() As String Implements IPacket.ID
             Get
                 Return _objWrappedClass.ID.ToString
             End Get
         End Property
 
-        Public ReadOnly Property ReqID() As String
+        Public ReadOnly Property ReqID() As String Implements IPacket.ReqID
             Get
                 Return _objWrappedClass.ReqID.ToString
             End Get
         End Property
 
-        Public ReadOnly Property OpCode() As Loconet.OpCodes
+        Public ReadOnly Property OpCode() As Loconet.OpCodes Implements IPacket.OpCode
             Get
                 Return _objWrappedClass.OpCode
             End Get
         End Property
 
-        Public ReadOnly Property Description() As String
+        Public ReadOnly Property Description() As String Implements IPacket.Description
             Get
                 Return _objWrappedClass.Description
             End Get
         End Property
 
-        Public ReadOnly Property ParmsDesc() As String
+        Public ReadOnly Property ParmsDesc() As String Implements IPacket.ParmsDesc
             Get
                 Return _objWrappedClass.ParmsDesc
             End Get
@@ -60,13 +60,13 @@ Namespace Loconet_CCW
         ''' <summary>
         ''' This returns the wrapped packet's Bytes value as given, with no copy made here.
         ''' </summary>
-        Public ReadOnly Property Bytes() As Byte()
+        Public ReadOnly Property Bytes() As Byte() Implements IPacket.Bytes
             Get
                 Return _objWrappedClass.Bytes
             End Get
         End Property
 
-        Public Function BytesToString(ByVal blnInHex As Boolean) As String
+        Public Function BytesToString(ByVal blnInHex As Boolean) As String Implements IPacket.BytesToString
             Return _objWrappedClass.BytesToString(blnInHex)
         End Function
 
@@ -74,7 +74,7 @@ Namespace Loconet_CCW
         ''' This returns whatever the wrapped packet's Clone returns. The result is not wrapped in
         ''' this COM class.
         ''' </summary>
-        Public Function Clone() As Object
+        Public Function Clone() As Object Implements IPacket.Clone
             Return _objWrappedClass.Clone
         End Function
 
@@ -113,7 +113,7 @@ Namespace Loconet_CCW
         ''' <summary>
         ''' Use SetFunction to change a single entry.
         ''' </summary>
-        Public ReadOnly Property Functions() As Loconet.OnOffState()
+        Public ReadOnly Property Functions() As Loconet.OnOff()
             Get
                 Return CType(_objWrappedClass, Loconet.PkSetSlotDirFunc).Functions
             End Get
@@ -123,8 +123,8 @@ Namespace Loconet_CCW
         ''' instead. An index outside the array's bounds throws IndexOutOfRangeException and the
         ''' packet is left unchanged.
         ''' </summary>
-        Public Sub SetFunction(ByVal bytFuncIdx As Byte, ByVal enuOnOffState As Loconet.OnOffState)
-            Dim abytTemp() As Loconet.OnOffState
+        Public Sub SetFunction(ByVal bytFuncIdx As Byte, ByVal enuOnOffState As Loconet.OnOff)
+            Dim abytTemp() As Loconet.OnOff
             abytTemp = CType(_objWrappedClass, Loconet.PkSetSlotDirFunc).Functions
             abytTemp(bytFuncIdx) = enuOnOffState
             ' The modified array is written back through the packet's setter, so the packet
@@ -156,47 +156,47 @@ Namespace Loconet_CCW
             End Get
         End Property
 
-        Public ReadOnly Property ID() As String
+        Public ReadOnly Property ID() As String Implements IPacket.ID
             Get
                 Return _objWrappedClass.ID.ToString
             End Get
         End Property
 
-        Public ReadOnly Property ReqID() As String
+        Public ReadOnly Property ReqID() As String Implements IPacket.ReqID
             Get
                 Return _objWrappedClass.ReqID.ToString
             End Get
         End Property
 
-        Public ReadOnly Property OpCode() As Loconet.OpCodes
+        Public ReadOnly Property OpCode() As Loconet.OpCodes Implements IPacket.OpCode
             Get
                 Return _objWrappedClass.OpCode
             End Get
         End Property
 
-        Public ReadOnly Property Description() As String
+        Public ReadOnly Property Description() As String Implements IPacket.Description
             Get
                 Return _objWrappedClass.Description
             End Get
         End Property
 
-        Public ReadOnly Property ParmsDesc() As String
+        Public ReadOnly Property ParmsDesc() As String Implements IPacket.ParmsDesc
             Get
                 Return _objWrappedClass.ParmsDesc
             End Get
         End Property
 
-        Public ReadOnly Property Bytes() As Byte()
+        Public ReadOnly Property Bytes() As Byte() Implements IPacket.Bytes
             Get
                 Return _objWrappedClass.Bytes
             End Get
         End Property
 
-        Public Function BytesToString(ByVal blnInHex As Boolean) As String
+        Public Function BytesToString(ByVal blnInHex As Boolean) As String Implements IPacket.BytesToString
             Return _objWrappedClass.BytesToString(blnInHex)
         End Function
 
-        Public Function Clone() As Object
+        Public Function Clone() As Object Implements IPacket.Clone
             Return _objWrappedClass.Clone
         End Function
 
@@ -250,47 +250,47 @@ Namespace Loconet_CCW
             End Get
         End Property
 
-        Public ReadOnly Property ID() As String
+        Public ReadOnly Property ID() As String Implements IPacket.ID
             Get
                 Return _objWrappedClass.ID.ToString
             End Get
         End Property
 
-        Public ReadOnly Property ReqID() As String
+        Public ReadOnly Property ReqID() As String Implements IPacket.ReqID
             Get
                 Return _objWrappedClass.ReqID.ToString
             End Get
         End Property
 
-        Public ReadOnly Property OpCode() As Loconet.OpCodes
+        Public ReadOnly Property OpCode() As Loconet.OpCodes Implements IPacket.OpCode
             Get
                 Return _objWrappedClass.OpCode
             End Get
         End Property
 
-        Public ReadOnly Property Description() As String
+        Public ReadOnly Property Description() As String Implements IPacket.Description
             Get
                 Return _objWrappedClass.Description
             End Get
         End Property
 
-        Public ReadOnly Property ParmsDesc() As String
+        Public ReadOnly Property ParmsDesc() As String Implements IPacket.ParmsDesc
             Get
                 Return _objWrappedClass.ParmsDesc
             End Get
         End Property
 
-        Public ReadOnly Property Bytes() As Byte()
+        Public ReadOnly Property Bytes() As Byte() Implements IPacket.Bytes
             Get
                 Return _objWrappedClass.Bytes
             End Get
         End Property
 
-        Public Function BytesToString(ByVal blnInHex As Boolean) As String
+        Public Function BytesToString(ByVal blnInHex As Boolean) As String Implements IPacket.BytesToString
             Return _objWrappedClass.BytesToString(blnInHex)
         End Function
 
-        Public Function Clone() As Object
+        Public Function Clone() As Object Implements IPacket.Clone
             Return _objWrappedClass.Clone
         End Function
 
@@ -398,47 +398,47 @@ Namespace Loconet_CCW
             End Get
         End Property
 
-        Public ReadOnly Property ID() As String
+        Public ReadOnly Property ID() As String Implements IPacket.ID
             Get
                 Return _objWrappedClass.ID.ToString
             End Get
         End Property
 
-        Public ReadOnly Property ReqID() As String
+        Public ReadOnly Property ReqID() As String Implements IPacket.ReqID
             Get
                 Return _objWrappedClass.ReqID.ToString
             End Get
         End Property
 
-        Public ReadOnly Property OpCode() As Loconet.OpCodes
+        Public ReadOnly Property OpCode() As Loconet.OpCodes Implements IPacket.OpCode
             Get
                 Return _objWrappedClass.OpCode
             End Get
         End Property
 
-        Public ReadOnly Property Description() As String
+        Public ReadOnly Property Description() As String Implements IPacket.Description
             Get
                 Return _objWrappedClass.Description
             End Get
         End Property
 
-        Public ReadOnly Property ParmsDesc() As String
+        Public ReadOnly Property ParmsDesc() As String Implements IPacket.ParmsDesc
             Get
                 Return _objWrappedClass.ParmsDesc
             End Get
         End Property
 
-        Public ReadOnly Property Bytes() As Byte()
+        Public ReadOnly Property Bytes() As Byte() Implements IPacket.Bytes
             Get
                 Return _objWrappedClass.Bytes
             End Get
         End Property
 
-        Public Function BytesToString(ByVal blnInHex As Boolean) As String
+        Public Function BytesToString(ByVal blnInHex As Boolean) As String Implements IPacket.BytesToString
             Return _objWrappedClass.BytesToString(blnInHex)
         End Function
 
-        Public Function Clone() As Object
+        Public Function Clone() As Object Implements IPacket.Clone
             Return _objWrappedClass.Clone
         End Function
 

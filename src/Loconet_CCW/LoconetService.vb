@@ -45,11 +45,11 @@ Public Class LoconetService
 #Region " Local Properties and Methods "
 
   ' Property: ComPort. Comm port to use for talking to Loconet.
-  Public Property ComPort() As RRAutoLib.Loconet.ComPort
+  Public Property ComPort() As Byte
     Get
       Return _objLoconetService.ComPort
     End Get
-    Set(ByVal Value As RRAutoLib.Loconet.ComPort)
+    Set(ByVal Value As Byte)
       _objLoconetService.ComPort = Value
     End Set
   End Property
@@ -74,9 +74,13 @@ Public Class LoconetService
   ' Starts the Loconet service on this computer.
   Public Function Start() As String
     Dim exError As Exception
-    ' Failure comes back as an Exception value rather than being thrown, so the COM client gets
+    ' Failure is caught here rather than thrown on, so the COM client gets
     ' the message text. On success the function returns Nothing.
-    exError = _objLoconetService.Start
+    Try
+      _objLoconetService.Start()
+    Catch exStart As Exception
+      exError = exStart
+    End Try
     If exError IsNot Nothing Then
       Return exError.Message
     Else
@@ -209,7 +213,7 @@ Public Class LoconetService
 
   ' Transmits a buffered high-priority speed change over the Loconet.
   Public Sub TxPriorityBufferedSpeed(ByVal bytSlot As Byte, ByVal bytSpeed As Byte)
-    _objLoconetService.TxPriorityBufferedSpeed(bytSlot, bytSpeed, Nothing)
+    _objLoconetService.TxPrioritySpeed(bytSlot, bytSpeed, Nothing)
   End Sub
 
   ' Stops the Loconet service on this computer.

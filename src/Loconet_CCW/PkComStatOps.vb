@@ -8,7 +8,7 @@ Namespace Loconet_CCW
 ''' <summary>Command station special OPS report.</summary>
 <ComClass("C2C722E2-8E73-409e-BFEB-599CDF4058CF", "FA24C90D-0127-40f3-9748-ED3DE498E2A1", "086DD98B-3047-454d-903E-745BAD223AAF")>
 Public NotInheritable Class PkComStatOps
-    Implements RRAutoLib.Loconet_CCW.IPacket
+    Implements IPacket
 
     ''' <summary>
     ''' Typed as the base Packet. CommandStationOps casts it to PkComStatOps, which works because
@@ -19,7 +19,7 @@ Public NotInheritable Class PkComStatOps
     ''' <summary>
     ''' Friend, so the internal packet never appears on the COM interface.
     ''' </summary>
-    Friend ReadOnly Property WrappedClass() As RRAutoLib.Loconet.Packet
+    Friend ReadOnly Property WrappedClass() As RRAutoLib.Loconet.Packet Implements IPacket.WrappedClass
         Get
             Return _objWrappedClass
         End Get
@@ -64,7 +64,7 @@ Public NotInheritable Class PkComStatOps
     ''' CType to PkRdWrSlotData throws InvalidCastException unless the wrapped packet is of that
     ''' type. The status flags below share this rule.
     ''' </summary>
-    Public Property Slot() As Byte Implements RRAutoLib.Loconet_CCW.IPacket.Slot
+    Public Property Slot() As Byte
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).Slot
         End Get
@@ -73,25 +73,25 @@ Public NotInheritable Class PkComStatOps
         End Set
     End Property
 
-    Public ReadOnly Property ServTrackIsBusy() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.ServTrackIsBusy
+    Public ReadOnly Property ServTrackIsBusy() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).ServTrackIsBusy
         End Get
     End Property
 
-    Public ReadOnly Property IsLoconet11() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.IsLoconet11
+    Public ReadOnly Property IsLoconet11() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).IsLoconet11
         End Get
     End Property
 
-    Public ReadOnly Property TrackIsPaused() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.TrackIsPaused
+    Public ReadOnly Property TrackIsPaused() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).TrackIsPaused
         End Get
     End Property
 
-    Public ReadOnly Property TrackPowerIsOn() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.TrackPowerIsOn
+    Public ReadOnly Property TrackPowerIsOn() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).TrackPowerIsOn
         End Get

@@ -11,7 +11,7 @@ Namespace Loconet_CCW
 ''' </summary>
 <ComClass("87F33E8E-B744-4ea4-B568-03DA27AA2A8C", "04F18CE3-6630-4d71-BF38-9F79819C3B15", "F233E135-3285-4bcf-93B9-406D864ED458")>
 Public NotInheritable Class PkDccProgram
-    Implements RRAutoLib.Loconet_CCW.IPacket
+    Implements IPacket
 
     ''' <summary>
     ''' Typed as the base Packet. The programming members below cast it to PkDccProgram, which works
@@ -19,7 +19,7 @@ Public NotInheritable Class PkDccProgram
     ''' </summary>
     Private _objWrappedClass As RRAutoLib.Loconet.Packet
 
-    Friend ReadOnly Property WrappedClass() As RRAutoLib.Loconet.Packet
+    Friend ReadOnly Property WrappedClass() As RRAutoLib.Loconet.Packet Implements IPacket.WrappedClass
         Get
             Return _objWrappedClass
         End Get
@@ -64,7 +64,7 @@ Public NotInheritable Class PkDccProgram
     ''' CType to PkRdWrSlotData throws InvalidCastException unless the wrapped packet is of that
     ''' type. The status flags below follow the same rule.
     ''' </summary>
-    Public Property Slot() As Byte Implements RRAutoLib.Loconet_CCW.IPacket.Slot
+    Public Property Slot() As Byte
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).Slot
         End Get
@@ -73,25 +73,25 @@ Public NotInheritable Class PkDccProgram
         End Set
     End Property
 
-    Public ReadOnly Property ServTrackIsBusy() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.ServTrackIsBusy
+    Public ReadOnly Property ServTrackIsBusy() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).ServTrackIsBusy
         End Get
     End Property
 
-    Public ReadOnly Property IsLoconet11() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.IsLoconet11
+    Public ReadOnly Property IsLoconet11() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).IsLoconet11
         End Get
     End Property
 
-    Public ReadOnly Property TrackIsPaused() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.TrackIsPaused
+    Public ReadOnly Property TrackIsPaused() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).TrackIsPaused
         End Get
     End Property
 
-    Public ReadOnly Property TrackPowerIsOn() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.TrackPowerIsOn
+    Public ReadOnly Property TrackPowerIsOn() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).TrackPowerIsOn
         End Get

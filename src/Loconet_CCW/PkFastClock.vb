@@ -7,7 +7,7 @@ Namespace Loconet_CCW
 ''' <summary>Fast clock is used to pass the time of day around between throttles.</summary>
 <ComClass("2B062D42-256E-45c8-A53E-EC59916EFB7B", "6113527D-31E7-49a8-BAD3-7E3F2BC8D41C", "816AC5BE-061C-4c6c-9A62-E12F2ADAE258")>
 Public NotInheritable Class PkFastClock
-    Implements RRAutoLib.Loconet_CCW.IPacket
+    Implements IPacket
     ''' <summary>
     ''' Held as the base Packet. Only the Slot and track status members cast it, and they cast to
     ''' PkRdWrSlotData.
@@ -17,7 +17,7 @@ Public NotInheritable Class PkFastClock
     ''' <summary>
     ''' Friend only, so COM clients never see the internal packet.
     ''' </summary>
-    Friend ReadOnly Property WrappedClass() As RRAutoLib.Loconet.Packet
+    Friend ReadOnly Property WrappedClass() As RRAutoLib.Loconet.Packet Implements IPacket.WrappedClass
         Get
             Return _objWrappedClass
         End Get
@@ -62,7 +62,7 @@ Public NotInheritable Class PkFastClock
     ''' CType to PkRdWrSlotData throws InvalidCastException unless the wrapped PkFastClock is of
     ''' that type. The same holds for the four status flags below.
     ''' </summary>
-    Public Property Slot() As Byte Implements RRAutoLib.Loconet_CCW.IPacket.Slot
+    Public Property Slot() As Byte
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).Slot
         End Get
@@ -71,25 +71,25 @@ Public NotInheritable Class PkFastClock
         End Set
     End Property
 
-    Public ReadOnly Property ServTrackIsBusy() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.ServTrackIsBusy
+    Public ReadOnly Property ServTrackIsBusy() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).ServTrackIsBusy
         End Get
     End Property
 
-    Public ReadOnly Property IsLoconet11() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.IsLoconet11
+    Public ReadOnly Property IsLoconet11() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).IsLoconet11
         End Get
     End Property
 
-    Public ReadOnly Property TrackIsPaused() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.TrackIsPaused
+    Public ReadOnly Property TrackIsPaused() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).TrackIsPaused
         End Get
     End Property
 
-    Public ReadOnly Property TrackPowerIsOn() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.TrackPowerIsOn
+    Public ReadOnly Property TrackPowerIsOn() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).TrackPowerIsOn
         End Get

@@ -130,11 +130,11 @@ Public NotInheritable Class PkInput
             CType(Me.WrappedClass(), RRAutoLib.Loconet.PkInput).DS54InputType = Value
         End Set
     End Property
-    Public Property State() As RRAutoLib.Loconet.OnOffState
+    Public Property State() As RRAutoLib.Loconet.OnOff
         Get
             Return CType(Me.WrappedClass(), RRAutoLib.Loconet.PkInput).State
         End Get
-        Set(ByVal Value As RRAutoLib.Loconet.OnOffState)
+        Set(ByVal Value As RRAutoLib.Loconet.OnOff)
             CType(Me.WrappedClass(), RRAutoLib.Loconet.PkInput).State = Value
         End Set
     End Property

@@ -11,7 +11,7 @@ Namespace Loconet_CCW
 ''' </summary>
 <ComClass("C1622291-394B-4f88-BBDE-0AE94B0DA2EB", "94DC9C6C-1159-4fc7-94D6-5642BD643A60", "93C6387E-C3A7-40d3-B542-C1D1D4B1AF5A")>
 Public NotInheritable Class PkLocoSlot
-    Implements RRAutoLib.Loconet_CCW.IPacket
+    Implements IPacket
     ''' <summary>
     ''' Held as the base Packet so the shared IPacket members need no cast. The loco members below
     ''' cast it back to PkLocoSlot, which works because both constructors only store that type.
@@ -22,7 +22,7 @@ Public NotInheritable Class PkLocoSlot
     ''' Friend, so only code in this assembly can reach the internal packet, and it stays off the
     ''' COM interface.
     ''' </summary>
-    Friend ReadOnly Property WrappedClass() As RRAutoLib.Loconet.Packet
+    Friend ReadOnly Property WrappedClass() As RRAutoLib.Loconet.Packet Implements IPacket.WrappedClass
         Get
             Return _objWrappedClass
         End Get
@@ -70,7 +70,7 @@ Public NotInheritable Class PkLocoSlot
     ''' Slot and the four track status flags below cast to PkRdWrSlotData. CType throws
     ''' InvalidCastException unless the wrapped packet is of that type.
     ''' </summary>
-    Public Property Slot() As Byte Implements RRAutoLib.Loconet_CCW.IPacket.Slot
+    Public Property Slot() As Byte
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).Slot
         End Get
@@ -78,22 +78,22 @@ Public NotInheritable Class PkLocoSlot
             CType(_objWrappedClass, Loconet.PkRdWrSlotData).Slot = Value
         End Set
     End Property
-    Public ReadOnly Property ServTrackIsBusy() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.ServTrackIsBusy
+    Public ReadOnly Property ServTrackIsBusy() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).ServTrackIsBusy
         End Get
     End Property
-    Public ReadOnly Property IsLoconet11() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.IsLoconet11
+    Public ReadOnly Property IsLoconet11() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).IsLoconet11
         End Get
     End Property
-    Public ReadOnly Property TrackIsPaused() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.TrackIsPaused
+    Public ReadOnly Property TrackIsPaused() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).TrackIsPaused
         End Get
     End Property
-    Public ReadOnly Property TrackPowerIsOn() As Boolean Implements RRAutoLib.Loconet_CCW.IPacket.TrackPowerIsOn
+    Public ReadOnly Property TrackPowerIsOn() As Boolean
         Get
             Return CType(_objWrappedClass, Loconet.PkRdWrSlotData).TrackPowerIsOn
         End Get
@@ -141,19 +141,19 @@ Public NotInheritable Class PkLocoSlot
             CType(_objWrappedClass, Loconet.PkLocoSlot).Direction = Value
         End Set
     End Property
-    Public Property Functions0to4() As Loconet.OnOffState()
+    Public Property Functions0to4() As Loconet.OnOff()
         Get
             Return CType(_objWrappedClass, Loconet.PkLocoSlot).Functions0to4
         End Get
-        Set(ByVal Value As Loconet.OnOffState())
+        Set(ByVal Value As Loconet.OnOff())
             CType(_objWrappedClass, Loconet.PkLocoSlot).Functions0to4 = Value
         End Set
     End Property
-    Public Property Functions5to8() As Loconet.OnOffState()
+    Public Property Functions5to8() As Loconet.OnOff()
         Get
             Return CType(_objWrappedClass, Loconet.PkLocoSlot).Functions5to8
         End Get
-        Set(ByVal Value As Loconet.OnOffState())
+        Set(ByVal Value As Loconet.OnOff())
             CType(_objWrappedClass, Loconet.PkLocoSlot).Functions5to8 = Value
         End Set
     End Property

@@ -33,7 +33,7 @@ Public NotInheritable Class PkSetPowerOn
 #Region " Local Properties and Methods "
 
   ' ID of this packet.
-  Public ReadOnly Property ID() As String
+  Public ReadOnly Property ID() As String Implements IPacket.ID
     Get
       ' Returned as a string, so the COM client sees plain text whatever the type of ID.
       Return _objWrappedClass.ID.ToString()
@@ -41,47 +41,47 @@ Public NotInheritable Class PkSetPowerOn
   End Property
 
   ' ID of the packet that caused the LACK of this packet to be sent.
-  Public ReadOnly Property ReqID() As String
+  Public ReadOnly Property ReqID() As String Implements IPacket.ReqID
     Get
       Return _objWrappedClass.ReqID.ToString
     End Get
   End Property
 
   ' OpCode of this packet.
-  Public ReadOnly Property OpCode() As OpCodes
+  Public ReadOnly Property OpCode() As OpCodes Implements IPacket.OpCode
     Get
       Return _objWrappedClass.OpCode
     End Get
   End Property
 
   ' Read only Property: Description.
-  Public ReadOnly Property Description() As String
+  Public ReadOnly Property Description() As String Implements IPacket.Description
     Get
       Return _objWrappedClass.Description
     End Get
   End Property
 
   ' Read only Property: ParmsDesc.
-  Public ReadOnly Property ParmsDesc() As String
+  Public ReadOnly Property ParmsDesc() As String Implements IPacket.ParmsDesc
     Get
       Return _objWrappedClass.ParmsDesc
     End Get
   End Property
 
   ' Returns the raw bytes of this packet.
-  Public ReadOnly Property Bytes() As Byte()
+  Public ReadOnly Property Bytes() As Byte() Implements IPacket.Bytes
     Get
       Return _objWrappedClass.Bytes
     End Get
   End Property
 
   ' Returns the bytes of this packet formatted as a string.
-Public Function BytesToString(ByVal blnInHex As Boolean) As String
+Public Function BytesToString(ByVal blnInHex As Boolean) As String Implements IPacket.BytesToString
     Return _objWrappedClass.BytesToString(blnInHex)
   End Function
 
   ' Creates a new object that is a copy of the current instance.
-Public Function Clone() As Object
+Public Function Clone() As Object Implements IPacket.Clone
     Return _objWrappedClass.Clone
   End Function
 

@@ -78,7 +78,7 @@ Public NotInheritable Class PkSetSlotFunc5to8
     ''' <summary>
     ''' Read-only on the wrapper. Clients change a single function only through SetFunction.
     ''' </summary>
-    Public ReadOnly Property Functions() As RRAutoLib.Loconet.OnOffState()
+    Public ReadOnly Property Functions() As RRAutoLib.Loconet.OnOff()
         Get
             Return CType(Me.WrappedClass(), RRAutoLib.Loconet.PkSetSlotFunc5to8).Functions
         End Get
@@ -87,8 +87,8 @@ Public NotInheritable Class PkSetSlotFunc5to8
     ''' Reads the whole array, changes one entry and writes it all back, so the remaining functions
     ''' keep their current values.
     ''' </summary>
-    Public Sub SetFunction(ByVal bytFuncIdx As Byte, ByVal enuOnOffState As RRAutoLib.Loconet.OnOffState)
-        Dim objFunctions As RRAutoLib.Loconet.OnOffState()
+    Public Sub SetFunction(ByVal bytFuncIdx As Byte, ByVal enuOnOffState As RRAutoLib.Loconet.OnOff)
+        Dim objFunctions As RRAutoLib.Loconet.OnOff()
         objFunctions = Me.Functions()
         ' The index is zero-based into the returned array. Anything past its upper bound throws
         ' IndexOutOfRangeException, and the setter below is then never reached.

@@ -79,7 +79,7 @@ Public NotInheritable Class PkSetSlotFunc9to12
     ''' This property is read-only on the wrapper, so SetFunction is the only way a client changes a
     ''' function here.
     ''' </summary>
-    Public ReadOnly Property Functions() As RRAutoLib.Loconet.OnOffState()
+    Public ReadOnly Property Functions() As RRAutoLib.Loconet.OnOff()
         Get
             Return CType(Me.WrappedClass(), RRAutoLib.Loconet.PkSetSlotFunc9to12).Functions
         End Get
@@ -88,8 +88,8 @@ Public NotInheritable Class PkSetSlotFunc9to12
     ''' Performs a read-modify-write of a single entry, so every other function keeps the value just
     ''' read from Functions.
     ''' </summary>
-    Public Sub SetFunction(ByVal bytFuncIdx As Byte, ByVal enuOnOffState As RRAutoLib.Loconet.OnOffState)
-        Dim objFunctions As RRAutoLib.Loconet.OnOffState()
+    Public Sub SetFunction(ByVal bytFuncIdx As Byte, ByVal enuOnOffState As RRAutoLib.Loconet.OnOff)
+        Dim objFunctions As RRAutoLib.Loconet.OnOff()
         objFunctions = Me.Functions
         ' bytFuncIdx indexes the array as returned, running from 0 to its upper bound. A larger
         ' index throws IndexOutOfRangeException before anything is assigned back.

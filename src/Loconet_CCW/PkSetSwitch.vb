@@ -97,11 +97,11 @@ Public NotInheritable Class PkSetSwitch
             CType(Me.WrappedClass(), RRAutoLib.Loconet.PkSetSwitch).State = Value
         End Set
     End Property
-    Public Property Key() As RRAutoLib.Loconet.OnOffState
+    Public Property Key() As RRAutoLib.Loconet.OnOff
         Get
             Return CType(Me.WrappedClass(), RRAutoLib.Loconet.PkSetSwitch).Key
         End Get
-        Set(ByVal Value As RRAutoLib.Loconet.OnOffState)
+        Set(ByVal Value As RRAutoLib.Loconet.OnOff)
             CType(Me.WrappedClass(), RRAutoLib.Loconet.PkSetSwitch).Key = Value
         End Set
 

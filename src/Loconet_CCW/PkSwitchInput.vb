@@ -89,7 +89,7 @@ Public NotInheritable Class PkSwitchInput
             Return CType(Me.WrappedClass(), RRAutoLib.Loconet.PkSwitchInput).DS54InputType
         End Get
     End Property
-    Public ReadOnly Property State() As RRAutoLib.Loconet.OnOffState
+    Public ReadOnly Property State() As RRAutoLib.Loconet.OnOff
         Get
             Return CType(Me.WrappedClass(), RRAutoLib.Loconet.PkSwitchInput).State
         End Get

@@ -266,6 +266,83 @@ Partial Public Module CompilerService
 
     End Function
 
+    ''' <summary>
+    ''' Compiles the generated source in memory and returns its errors, placed by ParseMarker. With
+    ''' blnBind and no errors, the assembly is loaded, each event script's method is bound to the
+    ''' events it names and each step script's method is run so that it defines its steps.
+    ''' </summary>
+    Public Function CompileScript(blnBind As Boolean) As List(Of ScriptError)
+
+        Dim objTree = Microsoft.CodeAnalysis.VisualBasic.VisualBasicSyntaxTree.ParseText(GenerateCode())
+        ' The generated imports need mscorlib, System, System.Core and Microsoft.VisualBasic.
+        Dim objReferences = {GetType(Object), GetType(Uri), GetType(Enumerable), GetType(Constants), GetType(CtcService)}.Select(Function(t) Microsoft.CodeAnalysis.MetadataReference.CreateFromFile(t.Assembly.Location))
+        Dim objCompilation = Microsoft.CodeAnalysis.VisualBasic.VisualBasicCompilation.Create("CompiledUserScript", {objTree}, objReferences,
+            New Microsoft.CodeAnalysis.VisualBasic.VisualBasicCompilationOptions(Microsoft.CodeAnalysis.OutputKind.DynamicallyLinkedLibrary))
+        Dim objErrors As New List(Of ScriptError)
+
+        Using objStream As New IO.MemoryStream
+            For Each objDiagnostic In objCompilation.Emit(objStream).Diagnostics.Where(Function(d) d.Severity = Microsoft.CodeAnalysis.DiagnosticSeverity.Error)
+                With objDiagnostic.Location.GetLineSpan.StartLinePosition
+                    objErrors.Add(New ScriptError With {.Line = .Line + 1, .Column = .Character + 1, .ErrorText = objDiagnostic.GetMessage})
+                End With
+            Next
+
+            If objErrors.Count > 0 Then
+                ' The lines as the compiler counts them, so that error lines and marker lines agree.
+                Dim straScriptLines As String() = objTree.GetText.Lines.Select(Function(l) l.ToString).ToArray
+                Dim objMarkers As New Stack
+                objMarkers.Push(New With {.Context = "", .Location = "", .Line = 0})
+                For intLinePos As Integer = 1 To straScriptLines.Length
+                    For Each strMarkerName In {"Assembly", "EventScriptsModule", "EventScriptMethod", "EventScriptUserCode", "StepScriptsModule", "StepScriptMethod", "StepScriptUserCode", "GlobalScriptsModule", "GlobalScriptUserCode"}
+                        If ParseMarker(straScriptLines, intLinePos, strMarkerName, objMarkers, objErrors) Then Exit For
+                    Next
+                Next
+            ElseIf blnBind Then
+                _objScriptAssembly = Reflection.Assembly.Load(objStream.ToArray)
+                BindScript()
+            End If
+        End Using
+
+        Return objErrors
+
+    End Function
+
+    Private Sub BindScript()
+
+        Dim objType As Type = _objScriptAssembly.GetType("CompiledUserScript.EventScripts")
+        For Each objScript As EventScript In CtcService.EventScripts.Where(Function(s) s.Enabled)
+            Dim delHandler = [Delegate].CreateDelegate(GetType(Func(Of ScriptEventArgs, Task)), objType.GetMethod($"_{objScript.ID.ToString("N")}"))
+            For Each objBinding As EventScript.EventBinding In objScript.EventBindings
+                objBinding.Owner.ScriptEventBinder.BindHandler(objBinding.EventName, objScript.ToString, delHandler)
+            Next
+        Next
+
+        objType = _objScriptAssembly.GetType("CompiledUserScript.StepScripts")
+        For Each objScript As StepScript In CtcService.StepScripts.Where(Function(s) s.Enabled)
+            Try
+                objType.GetMethod($"_{objScript.ID.ToString("N")}").Invoke(Nothing, {objScript})
+            Catch ex As Exception
+                CtcService.PostMessage(CtcService.MessageCat.Exception, $"Runtime error occurred in [{objScript}]: {If(ex.InnerException Is Nothing, ex.Message, ex.InnerException.Message)}")
+            End Try
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Removes the event scripts' handlers and lets go of the compiled assembly.
+    ''' </summary>
+    Friend Sub UnbindScript()
+
+        If _objScriptAssembly Is Nothing Then Exit Sub
+        For Each objScript As EventScript In CtcService.EventScripts.Where(Function(s) s.Enabled)
+            For Each objBinding As EventScript.EventBinding In objScript.EventBindings
+                objBinding.Owner.ScriptEventBinder.UnbindHandler(objBinding.EventName, objScript.ToString)
+            Next
+        Next
+        _objScriptAssembly = Nothing
+
+    End Sub
+
     Public ReadOnly Property IsScriptBound As Boolean
         Get
             Return _objScriptAssembly IsNot Nothing

@@ -8,7 +8,7 @@ Imports System.Threading
 Namespace Scripting
 
 
-    Public Module Scripting
+    Partial Public Module Scripting
 
 
 #Region " Methods "

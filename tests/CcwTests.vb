@@ -1,0 +1,99 @@
+Imports Ccw = RRAutoLib.Loconet_CCW
+
+''' <summary>The COM wrappers (Loconet_CCW) used as plain .NET classes, on the LocoNet interface stand-in.</summary>
+Public Class CcwTests
+
+    ' A whole packet: the given bytes and their checksum.
+    Private Shared Function Pk(ParamArray bytData() As Byte) As Byte()
+        Dim bytChk As Byte = &HFF
+        For Each bytByte As Byte In bytData
+            bytChk = bytChk Xor bytByte
+        Next
+        Return bytData.Concat({bytChk}).ToArray
+    End Function
+
+    Private Shared Sub WaitFor(fncDone As Func(Of Boolean))
+        Dim objWatch = Stopwatch.StartNew
+        While Not fncDone() AndAlso objWatch.ElapsedMilliseconds < 3000
+            Thread.Sleep(10)
+        End While
+        Assert.True(fncDone())
+    End Sub
+
+    Private Shared Function WasWritten(objStation As CommandStation, bytaPacket() As Byte) As Boolean
+        SyncLock objStation.Written
+            Return objStation.Written.Any(Function(b) b.SequenceEqual(bytaPacket))
+        End SyncLock
+    End Function
+
+    <Fact>
+    Public Sub ServiceWrapperSendsWrappersAndRaisesThemOnReceive()
+        Dim objStation = CommandStation.Find("COM3")
+        objStation.Reset()
+        Dim objService As New Ccw.LoconetService With {.ComPort = 3}
+        Dim objaRx As New List(Of Object)
+        AddHandler objService.RxPacket, Sub(objPacket)
+                                            SyncLock objaRx
+                                                objaRx.Add(objPacket)
+                                            End SyncLock
+                                        End Sub
+        Assert.Null(objService.Start())
+        Try
+            Assert.True(objService.IsStarted)
+
+            ' Wrapped packets go out as their wrapped packets; the echo comes back wrapped again.
+            Dim objSwitch As New Ccw.PkSetSwitch With {.Switch = 134, .State = SwitchState.Closed}
+            objService.TxPacket(objSwitch)
+            objService.TxPriorityPacket(New Ccw.PkSetPowerOn)
+            objService.TxPriorityBufferedSpeed(5, 40)
+            WaitFor(Function() WasWritten(objStation, Pk(&HB0, &H5, &H31)) AndAlso
+                               WasWritten(objStation, Pk(&H83)) AndAlso
+                               WasWritten(objStation, Pk(&HA0, 5, 40)))
+            WaitFor(Function()
+                        SyncLock objaRx
+                            Return objaRx.OfType(Of Ccw.PkSetSwitch).Any(Function(p) p.ID = objSwitch.ID)
+                        End SyncLock
+                    End Function)
+
+            ' Only packet wrappers are sent.
+            Assert.Throws(Of ApplicationException)(Sub() objService.TxPacket(New PkSetSwitch))
+            Assert.Throws(Of ApplicationException)(Sub() objService.TxPriorityPacket("B0 05 31"))
+
+            ' Layout reports come in as the matching wrapper types.
+            objStation.Inject(Pk(&HB2, &H5, &H50))
+            objStation.Inject(Pk(&HB1, &H5, &H30))
+            objStation.Inject(Pk(&HE7, &HE, 5, &H33, 3, 0, 0, 7, 0, 0, 0, 0, 0))
+            WaitFor(Function()
+                        SyncLock objaRx
+                            Return objaRx.OfType(Of Ccw.PkInput).Any AndAlso
+                                   objaRx.OfType(Of Ccw.PkSwitchInput).Any AndAlso
+                                   objaRx.OfType(Of Ccw.PkLocoSlot).Any(Function(p) p.Slot = 5 AndAlso p.Address = 3)
+                        End SyncLock
+                    End Function)
+        Finally
+            objService.Stop()
+        End Try
+        Assert.False(objService.IsStarted)
+    End Sub
+
+    <Fact>
+    Public Sub ServiceWrapperReturnsTheErrorTextOfAFailedStart()
+        Dim objService As New Ccw.LoconetService With {.ComPort = 9}
+        Assert.Contains("COM9", objService.Start())
+        Assert.False(objService.IsStarted)
+        objService.Stop()
+    End Sub
+
+    <Fact>
+    Public Sub WrappersCreatedFromComSetTheWrappedPacketsBytes()
+        Dim objSwitch As New Ccw.PkSetSwitch With {.Switch = 134, .State = SwitchState.Closed, .Key = OnOff.Off}
+        Assert.Equal(New Byte() {&HB0, &H5, &H21}, objSwitch.Bytes.Take(3))
+
+        ' SetFunction changes one function and keeps the others.
+        Dim objFunc As New Ccw.PkSetSlotFunc5to8 With {.Slot = 7}
+        objFunc.SetFunction(0, OnOff.On)
+        objFunc.SetFunction(2, OnOff.On)
+        Assert.Equal(New Byte() {&HA2, 7, &H5}, objFunc.Bytes.Take(3))
+    End Sub
+
+End Class

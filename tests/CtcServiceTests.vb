@@ -1,0 +1,187 @@
+Imports System.IO
+Imports RRAutoLib.CTC
+
+''' <summary>
+''' CtcService: start/stop, the CTC thread, guards, default names, save and load.
+''' </summary>
+Public Class CtcServiceTests
+    Implements IDisposable
+
+    Private ReadOnly _objMessages As New List(Of String)
+    Private ReadOnly _objStation As CommandStation = CommandStation.Find("COM3")
+
+    Public Sub New()
+        If CtcService.IsStarted Then CtcService.Stop()
+        CtcService.SimulationMode = False
+        CtcService.LoconetService.ComPort = 3
+        _objStation.Reset()
+        Dim objaLists As IEnumerable(Of CtcObjectBase)() = {CtcService.Tracks, CtcService.Blocks, CtcService.Routes,
+            CtcService.Sensors, CtcService.Signals, CtcService.Accessories, CtcService.Labels, CtcService.Buttons,
+            CtcService.Engines, CtcService.Sequences, CtcService.EventScripts, CtcService.StepScripts, CtcService.GlobalScripts}
+        For Each objObject In objaLists.SelectMany(Function(l) l).ToList
+            objObject.DeleteSelf()
+        Next
+        AddHandler CtcService.MessagePosted, AddressOf OnMessage
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If CtcService.IsStarted Then CtcService.Stop()
+        RemoveHandler CtcService.MessagePosted, AddressOf OnMessage
+    End Sub
+
+    Private Sub OnMessage(enuCat As CtcService.MessageCat, strMessage As String)
+        SyncLock _objMessages
+            _objMessages.Add(strMessage)
+        End SyncLock
+    End Sub
+
+    Private Function Written() As List(Of String)
+        SyncLock _objStation.Written
+            Return _objStation.Written.Select(Function(b) BitConverter.ToString(b)).ToList
+        End SyncLock
+    End Function
+
+    Private Shared Function Hex(objPacket As Packet) As String
+        Return BitConverter.ToString(objPacket.Bytes)
+    End Function
+
+    ''' <summary>
+    ''' A turnout at switch address 5, Straight (active) and Diverging.
+    ''' </summary>
+    Private Shared Function AddTurnout() As Track
+        Dim objTrack As New Track(Track.TrackType.TurnoutLeft, 3)
+        objTrack.States.Add(Track.TrackState.Straight, "Straight", New PkSetSwitch(5, SwitchState.Straight, OnOff.On))
+        objTrack.States.Add(Track.TrackState.Diverging, "Diverging", New PkSetSwitch(5, SwitchState.Thrown, OnOff.On))
+        CtcService.Tracks.Add(objTrack)
+        Return objTrack
+    End Function
+
+    <Fact>
+    Public Sub StartOnStandIn_BroadcastsStatesQueriesSensorsAndStops()
+        AddTurnout()
+        CtcService.Start()
+        Assert.True(CtcService.IsStarted)
+        Assert.True(CtcService.LoconetService.IsStarted)
+
+        Dim objExpected As New List(Of String) From {Hex(New PkSetSwitch(5, SwitchState.Straight, OnOff.On))}
+        For Each enuState In {SwitchState.Straight, SwitchState.Thrown}
+            For srtAddress As UShort = 1017 To 1020
+                objExpected.Add(Hex(New PkSetSwitch(srtAddress, enuState, OnOff.Off)))
+            Next
+        Next
+        Assert.Equal(objExpected, Written())
+        Assert.Contains("Broadcast states completed.", _objMessages)
+        Assert.Contains("Query sensors completed.", _objMessages)
+
+        CtcService.Stop()
+        Assert.False(CtcService.IsStarted)
+        Assert.False(CtcService.LoconetService.IsStarted)
+    End Sub
+
+    <Fact>
+    Public Sub SimulationMode_StartsWithoutLoconetAndRecordsStates()
+        Dim objTrack As Track = AddTurnout()
+        CtcService.LoconetService.ComPort = 9
+        CtcService.SimulationMode = True
+        CtcService.Start()
+        Assert.False(CtcService.LoconetService.IsStarted)
+        Assert.True(objTrack.SetState("Diverging").Result)
+        Assert.Equal("Diverging", objTrack.State.Name)
+        CtcService.Stop()
+        CtcService.SimulationMode = False
+        Assert.Empty(Written())
+    End Sub
+
+    <Fact>
+    Public Sub CallFromOtherThread_RunsOnCtcThreadAndAwaitContinuesThere()
+        Dim objTrack As Track = AddTurnout()
+        CtcService.Start()
+        Assert.False(CtcService.IsCurrentThread)
+        Assert.True(objTrack.SetState(Track.TrackState.Diverging).Result)
+        Assert.Contains(Hex(New PkSetSwitch(5, SwitchState.Thrown, OnOff.On)), Written())
+
+        Dim objTcs As New TaskCompletionSource(Of Boolean())
+        CtcService.Execute(Async Sub()
+                               Dim blnBefore As Boolean = CtcService.IsCurrentThread
+                               Await Task.Delay(20)
+                               objTcs.SetResult({blnBefore, CtcService.IsCurrentThread})
+                           End Sub)
+        Assert.Equal({True, True}, objTcs.Task.Result)
+    End Sub
+
+    <Fact>
+    Public Sub Guards_StoppedRefusesOperationsStartedRefusesDefinitionChanges()
+        Dim objTrack As Track = AddTurnout()
+        Assert.Throws(Of CtcIsStoppedException)(Sub() objTrack.Press())
+        Assert.Throws(Of CtcIsStoppedException)(Sub() CtcService.Stop())
+
+        CtcService.Start()
+        Assert.Throws(Of CtcIsStartedException)(Sub() CtcService.Tracks.Add(New Track))
+        Assert.Throws(Of CtcIsStartedException)(Sub() objTrack.Name = "T")
+        Assert.Throws(Of CtcIsStartedException)(Sub() objTrack.DeleteSelf())
+        Assert.Throws(Of CtcIsStartedException)(Sub() CtcService.Load(New MemoryStream, SerializationContent.Definition))
+        Dim objEx = Assert.Throws(Of CtcIsStartedException)(Sub() CtcService.Start())
+        Assert.Equal("Can not call [CtcService.Start] if CtcService is started.", objEx.Message)
+    End Sub
+
+    <Fact>
+    Public Sub AddAndDelete_GiveDefaultNamesAndRemoveAssociations()
+        Dim objFirst As Track = AddTurnout()
+        Dim objSecond As Track = AddTurnout()
+        Dim intFirst As Integer = CInt(objFirst.DefaultName.Substring(5))
+        Assert.Equal("Track" & intFirst, objFirst.Name)
+        Assert.Equal("Track" & (intFirst + 1), objSecond.Name)
+        objSecond.Name = "West"
+        Assert.Equal("West", objSecond.Name)
+
+        Dim objRoute As New Route
+        CtcService.Routes.Add(objRoute)
+        Assert.StartsWith("Route", objRoute.Name)
+        objRoute.RouteElements.Add(New Route.RouteElement(objFirst, Track.TrackState.Diverging))
+        Dim objBlock As New Block
+        CtcService.Blocks.Add(objBlock)
+        objFirst.Block = objBlock
+
+        objFirst.DeleteSelf()
+        Assert.Equal(0, objRoute.RouteElements.Count)
+        Assert.False(CtcService.Tracks.Contains(objFirst))
+        objBlock.DeleteSelf()
+        Assert.Null(objSecond.Block)
+    End Sub
+
+    <Fact>
+    Public Sub SaveAndLoad_DefinitionGivesSameObjectsAndStateRestoresTurnout()
+        Dim objTrack As Track = AddTurnout()
+        objTrack.Name = "East"
+        Dim objRoute As New Route
+        CtcService.Routes.Add(objRoute)
+        objRoute.RouteElements.Add(New Route.RouteElement(objTrack, Track.TrackState.Diverging))
+        Dim objDefinition As New MemoryStream
+        CtcService.Save(objDefinition, SerializationContent.Definition)
+
+        CtcService.SimulationMode = True
+        CtcService.Start()
+        objTrack.SetState("Diverging").Wait()
+        CtcService.Stop()
+        Dim objState As New MemoryStream
+        CtcService.Save(objState, SerializationContent.State)
+        CtcService.SimulationMode = False
+
+        objTrack.DeleteSelf()
+        objRoute.DeleteSelf()
+        objDefinition.Position = 0
+        CtcService.Load(objDefinition, SerializationContent.Definition)
+        Dim objLoaded As Track = CtcService.Tracks(objTrack.ID)
+        Assert.NotSame(objTrack, objLoaded)
+        Assert.Equal("East", objLoaded.Name)
+        Assert.Equal({"Straight", "Diverging"}, {objLoaded.States(1).Name, objLoaded.States(2).Name})
+        Assert.Equal("Straight", objLoaded.State.Name)
+        Assert.Same(objLoaded, CtcService.Routes(objRoute.ID).RouteElements(0).Track)
+
+        objState.Position = 0
+        CtcService.Load(objState, SerializationContent.State)
+        Assert.Same(objLoaded, CtcService.Tracks(objTrack.ID))
+        Assert.Equal("Diverging", objLoaded.State.Name)
+    End Sub
+
+End Class
