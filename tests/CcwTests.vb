@@ -1,6 +1,7 @@
 Imports Ccw = RRAutoLib.Loconet_CCW
 
 ''' <summary>The COM wrappers (Loconet_CCW) used as plain .NET classes, on the LocoNet interface stand-in.</summary>
+<Collection("COM3")>
 Public Class CcwTests
 
     ' A whole packet: the given bytes and their checksum.
@@ -26,6 +27,12 @@ Public Class CcwTests
         End SyncLock
     End Function
 
+    Private Shared Function Received(Of T)(objaRx As List(Of Object)) As List(Of T)
+        SyncLock objaRx
+            Return objaRx.OfType(Of T).ToList
+        End SyncLock
+    End Function
+
     <Fact>
     Public Sub ServiceWrapperSendsWrappersAndRaisesThemOnReceive()
         Dim objStation = CommandStation.Find("COM3")
@@ -42,18 +49,20 @@ Public Class CcwTests
             Assert.True(objService.IsStarted)
 
             ' Wrapped packets go out as their wrapped packets; the echo comes back wrapped again.
-            Dim objSwitch As New Ccw.PkSetSwitch With {.Switch = 134, .State = SwitchState.Closed}
+            Dim objSwitch As New Ccw.PkSetSwitch With {.Switch = 134, .State = SwitchState.Straight}
             objService.TxPacket(objSwitch)
             objService.TxPriorityPacket(New Ccw.PkSetPowerOn)
             objService.TxPriorityBufferedSpeed(5, 40)
             WaitFor(Function() WasWritten(objStation, Pk(&HB0, &H5, &H31)) AndAlso
                                WasWritten(objStation, Pk(&H83)) AndAlso
                                WasWritten(objStation, Pk(&HA0, 5, 40)))
-            WaitFor(Function()
-                        SyncLock objaRx
-                            Return objaRx.OfType(Of Ccw.PkSetSwitch).Any(Function(p) p.ID = objSwitch.ID)
-                        End SyncLock
-                    End Function)
+            WaitFor(Function() Received(Of Ccw.PkSetSwitch)(objaRx).Any(Function(p) p.ID = objSwitch.ID))
+
+            ' A reply's ReqID is the ID of the request it was matched to.
+            Dim objReq As New Ccw.PkGetSwitchState With {.Switch = 134}
+            objService.TxPacket(objReq)
+            WaitFor(Function() Received(Of Ccw.PkLongAck)(objaRx).Any)
+            Assert.Equal(objReq.ID, Received(Of Ccw.PkLongAck)(objaRx).Single.ReqID)
 
             ' Only packet wrappers are sent.
             Assert.Throws(Of ApplicationException)(Sub() objService.TxPacket(New PkSetSwitch))
@@ -63,13 +72,8 @@ Public Class CcwTests
             objStation.Inject(Pk(&HB2, &H5, &H50))
             objStation.Inject(Pk(&HB1, &H5, &H30))
             objStation.Inject(Pk(&HE7, &HE, 5, &H33, 3, 0, 0, 7, 0, 0, 0, 0, 0))
-            WaitFor(Function()
-                        SyncLock objaRx
-                            Return objaRx.OfType(Of Ccw.PkInput).Any AndAlso
-                                   objaRx.OfType(Of Ccw.PkSwitchInput).Any AndAlso
-                                   objaRx.OfType(Of Ccw.PkLocoSlot).Any(Function(p) p.Slot = 5 AndAlso p.Address = 3)
-                        End SyncLock
-                    End Function)
+            WaitFor(Function() Received(Of Ccw.PkInput)(objaRx).Any AndAlso Received(Of Ccw.PkSwitchInput)(objaRx).Any AndAlso
+                               Received(Of Ccw.PkLocoSlot)(objaRx).Any(Function(p) p.Slot = 5 AndAlso p.Address = 3))
         Finally
             objService.Stop()
         End Try
@@ -86,8 +90,9 @@ Public Class CcwTests
 
     <Fact>
     Public Sub WrappersCreatedFromComSetTheWrappedPacketsBytes()
-        Dim objSwitch As New Ccw.PkSetSwitch With {.Switch = 134, .State = SwitchState.Closed, .Key = OnOff.Off}
+        Dim objSwitch As New Ccw.PkSetSwitch With {.Switch = 134, .State = SwitchState.Straight, .Key = OnOff.Off}
         Assert.Equal(New Byte() {&HB0, &H5, &H21}, objSwitch.Bytes.Take(3))
+        Assert.Equal("B0 05 21 00", objSwitch.BytesToString(True))
 
         ' SetFunction changes one function and keeps the others.
         Dim objFunc As New Ccw.PkSetSlotFunc5to8 With {.Slot = 7}

@@ -4,6 +4,7 @@ Imports RRAutoLib.CTC
 ''' <summary>
 ''' CtcService: start/stop, the CTC thread, guards, default names, save and load.
 ''' </summary>
+<Collection("CtcService")>
 Public Class CtcServiceTests
     Implements IDisposable
 
@@ -37,12 +38,15 @@ Public Class CtcServiceTests
 
     Private Function Written() As List(Of String)
         SyncLock _objStation.Written
-            Return _objStation.Written.Select(Function(b) BitConverter.ToString(b)).ToList
+            Return _objStation.Written.Select(Function(b) BitConverter.ToString(b, 0, b.Length - 1)).ToList
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' A packet's bytes without the checksum, which is set when it is sent.
+    ''' </summary>
     Private Shared Function Hex(objPacket As Packet) As String
-        Return BitConverter.ToString(objPacket.Bytes)
+        Return BitConverter.ToString(objPacket.Bytes, 0, objPacket.Bytes.Length - 1)
     End Function
 
     ''' <summary>
@@ -100,6 +104,8 @@ Public Class CtcServiceTests
         Assert.True(objTrack.SetState(Track.TrackState.Diverging).Result)
         Assert.Contains(Hex(New PkSetSwitch(5, SwitchState.Thrown, OnOff.On)), Written())
 
+        ' Work that throws is posted as a message and the thread goes on.
+        CtcService.Execute(Sub() Throw New InvalidOperationException("boom"))
         Dim objTcs As New TaskCompletionSource(Of Boolean())
         CtcService.Execute(Async Sub()
                                Dim blnBefore As Boolean = CtcService.IsCurrentThread
@@ -107,6 +113,16 @@ Public Class CtcServiceTests
                                objTcs.SetResult({blnBefore, CtcService.IsCurrentThread})
                            End Sub)
         Assert.Equal({True, True}, objTcs.Task.Result)
+        Assert.Contains("boom", _objMessages)
+
+        ' A received packet is raised on the CTC thread.
+        Dim objRx As New TaskCompletionSource(Of Boolean)
+        Dim delRx As CtcService.RxPacketOnCtcThreadEventHandler = Sub(p) If TypeOf p Is PkInput Then objRx.TrySetResult(CtcService.IsCurrentThread)
+        AddHandler CtcService.RxPacketOnCtcThread, delRx
+        _objStation.Inject(&HB2, &H5, &H50, &H18)
+        Assert.True(objRx.Task.Wait(2000))
+        RemoveHandler CtcService.RxPacketOnCtcThread, delRx
+        Assert.True(objRx.Task.Result)
     End Sub
 
     <Fact>
@@ -174,7 +190,7 @@ Public Class CtcServiceTests
         Dim objLoaded As Track = CtcService.Tracks(objTrack.ID)
         Assert.NotSame(objTrack, objLoaded)
         Assert.Equal("East", objLoaded.Name)
-        Assert.Equal({"Straight", "Diverging"}, {objLoaded.States(1).Name, objLoaded.States(2).Name})
+        Assert.Equal({"Straight", "Diverging"}, {objLoaded.States(Track.TrackState.Straight).Name, objLoaded.States(Track.TrackState.Diverging).Name})
         Assert.Equal("Straight", objLoaded.State.Name)
         Assert.Same(objLoaded, CtcService.Routes(objRoute.ID).RouteElements(0).Track)
 

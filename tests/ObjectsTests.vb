@@ -46,12 +46,13 @@ Public Class ObjectsTests
 
     Private Function Written() As List(Of String)
         SyncLock _objStation.Written
-            Return _objStation.Written.Select(Function(b) BitConverter.ToString(b)).ToList
+            Return _objStation.Written.Select(Function(b) BitConverter.ToString(b, 0, b.Length - 1)).ToList
         End SyncLock
     End Function
 
+    ''' <summary>A packet's bytes without the checksum (set when it is sent).</summary>
     Private Shared Function Hex(objPacket As Packet) As String
-        Return BitConverter.ToString(objPacket.Bytes)
+        Return BitConverter.ToString(objPacket.Bytes, 0, objPacket.Bytes.Length - 1)
     End Function
 
     Private Shared Function Switch(srtAddress As UShort, enuState As SwitchState) As PkSetSwitch

@@ -305,24 +305,24 @@ Namespace CTC
 #Region "Start & Stop"
 
         ''' <summary>
-        ''' Binds the scripts, starts the LocoNet (unless in simulation mode) and the CTC thread, calls
+        ''' Starts the LocoNet (unless in simulation mode), binds the scripts, starts the CTC thread, calls
         ''' the objects' start hooks, broadcasts the states and queries the sensors.
         ''' </summary>
         Public Shared Sub Start()
             OnCtcThreadException.Check()
             CtcIsStartedException.Check()
-
-            ' Step scripts define their steps while the service is not yet started.
-            For Each objError As CompilerService.ScriptError In CompilerService.CompileScript(True)
-                PostMessage(MessageCat.Error, $"{objError.Location} ({objError.Line},{objError.Column}): {objError.ErrorText}")
-            Next
+            _objCmdQueue.Clear()
 
             If Not _blnSimulationMode Then
                 _objLoconetService.Start()
                 AddHandler _objLoconetService.RxPacketOnWorkerThread, AddressOf LoconetRxPacket
             End If
 
-            _objCmdQueue.Clear()
+            ' Step scripts define their steps while the service is not yet started.
+            For Each objError As CompilerService.ScriptError In CompilerService.CompileScript(True)
+                PostMessage(MessageCat.Error, $"{objError.Location} ({objError.Line},{objError.Column}): {objError.ErrorText}")
+            Next
+
             _objCtcThread = New Thread(AddressOf CtcThread) With {.IsBackground = True, .Name = "CtcService"}
             _objCtcThread.Start()
             _blnIsStarted = True

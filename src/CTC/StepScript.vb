@@ -251,11 +251,11 @@ Namespace CTC
         ' Calls from other threads are checked against the service state before anything is
         ' queued.
         CtcIsStoppedException.Check()
-        Dim objTcs As New TaskCompletionSource()
+        Dim objTcs As New TaskCompletionSource(Of Boolean)()
         CtcService.Execute(
           Async Sub()
             Await Me.StartAtOnCtc(intIdx)
-            objTcs.TrySetResult()
+            objTcs.TrySetResult(True)
           End Sub)
         Return objTcs.Task
       End If

@@ -588,6 +588,7 @@ Namespace Loconet
 
                     ' Set response data
                     _objTxRxSync.AssertedPacket.RxPacket = objPacket
+                    objPacket.ReqID = _objTxRxSync.AssertedPacket.ID
 
                     ' Inject asserted packet's tag onto the response tag in case tag is needed by event subscribers
                     objPacket.Tag = _objTxRxSync.AssertedPacket.Tag

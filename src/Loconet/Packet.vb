@@ -83,6 +83,7 @@ Namespace Loconet
     ''' </summary>
     Protected _sctID As Guid = Guid.NewGuid
     Protected _objRxPacket As Packet
+    Protected _sctReqID As Guid
     Protected _objTag As Object
     Protected _blnIsEchoe As Boolean
     Protected _dblTimeStamp As Double
@@ -165,6 +166,16 @@ Namespace Loconet
         End Set
     End Property
 
+    '''<summary>Gets the ID of the packet whose reply this packet is</summary>
+    Public Property ReqID As Guid
+        Get
+            Return _sctReqID
+        End Get
+        Friend Set(ByVal Value As Guid)
+            _sctReqID = Value
+        End Set
+    End Property
+
     ''' <summary>Gets/sets user's tag associated with this packet</summary>
     Public Property Tag As Object
         Get
@@ -203,11 +214,11 @@ Namespace Loconet
         End Get
     End Property
 
-    Public Function BytesToString() As String
+    Public Function BytesToString(Optional ByVal blnInHex As Boolean = True) As String
         Dim sbdBytes As New System.Text.StringBuilder
         For Each bytbyte As Byte In _bytaBytes
-            ' Produces space-separated two-digit uppercase hex, e.g. "83 7C".
-            Call sbdBytes.Append(String.Format("{0}{1:X2}", If(sbdBytes.Length > 0, " ", ""), bytbyte))
+            ' Produces space-separated two-digit uppercase hex, e.g. "83 7C", or decimal, e.g. "131 124".
+            Call sbdBytes.Append(String.Format(If(blnInHex, "{0}{1:X2}", "{0}{1}"), If(sbdBytes.Length > 0, " ", ""), bytbyte))
         Next
         Return sbdBytes.ToString
     End Function

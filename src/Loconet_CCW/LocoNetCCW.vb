@@ -553,12 +553,12 @@ Namespace Loconet_CCW
             Return _objWrappedClass.Clone
         End Function
         Public Sub New()
-            _objWrappedClass = New Loconet.PkStatus
+            _objWrappedClass = New Loconet.PkSlotStatus
         End Sub
         ''' <summary>
         ''' The wrapper shares the given packet rather than copying it.
         ''' </summary>
-        Friend Sub New(ByVal objPacket As Loconet.PkStatus)
+        Friend Sub New(ByVal objPacket As Loconet.PkSlotStatus)
             _objWrappedClass = objPacket
         End Sub
         ''' <summary>
@@ -567,10 +567,10 @@ Namespace Loconet_CCW
         ''' </summary>
         Property Slot() As Byte
             Get
-                Return CType(_objWrappedClass, Loconet.PkStatus).Slot
+                Return CType(_objWrappedClass, Loconet.PkSlotStatus).Slot
             End Get
             Set(ByVal Value As Byte)
-                CType(_objWrappedClass, Loconet.PkStatus).Slot = Value
+                CType(_objWrappedClass, Loconet.PkSlotStatus).Slot = Value
             End Set
         End Property
         ''' <summary>
@@ -579,10 +579,10 @@ Namespace Loconet_CCW
         ''' </summary>
         Property Activity() As RRAutoLib.Loconet.SlotActivity
             Get
-                Return CType(_objWrappedClass, Loconet.PkStatus).Activity
+                Return CType(_objWrappedClass, Loconet.PkSlotStatus).Activity
             End Get
             Set(ByVal Value As RRAutoLib.Loconet.SlotActivity)
-                CType(_objWrappedClass, Loconet.PkStatus).Activity = Value
+                CType(_objWrappedClass, Loconet.PkSlotStatus).Activity = Value
             End Set
         End Property
         ''' <summary>
@@ -591,10 +591,10 @@ Namespace Loconet_CCW
         ''' </summary>
         Property ConsistType() As RRAutoLib.Loconet.ConsistType
             Get
-                Return CType(_objWrappedClass, Loconet.PkStatus).ConsistType
+                Return CType(_objWrappedClass, Loconet.PkSlotStatus).ConsistType
             End Get
             Set(ByVal Value As RRAutoLib.Loconet.ConsistType)
-                CType(_objWrappedClass, Loconet.PkStatus).ConsistType = Value
+                CType(_objWrappedClass, Loconet.PkSlotStatus).ConsistType = Value
             End Set
         End Property
         ''' <summary>
@@ -603,10 +603,10 @@ Namespace Loconet_CCW
         ''' </summary>
         Property SpeedSteps() As RRAutoLib.Loconet.SpeedSteps
             Get
-                Return CType(_objWrappedClass, Loconet.PkStatus).SpeedSteps
+                Return CType(_objWrappedClass, Loconet.PkSlotStatus).SpeedSteps
             End Get
             Set(ByVal Value As RRAutoLib.Loconet.SpeedSteps)
-                CType(_objWrappedClass, Loconet.PkStatus).SpeedSteps = Value
+                CType(_objWrappedClass, Loconet.PkSlotStatus).SpeedSteps = Value
             End Set
         End Property
     End Class

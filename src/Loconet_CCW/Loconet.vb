@@ -303,10 +303,10 @@ Public NotInheritable Class PkSecurityElem
 
     Public Property Address() As Short
         Get
-            Return CType(_objWrappedClass, RRAutoLib.Loconet.PkSecurityElem).Address
+            Return CShort(CType(_objWrappedClass, RRAutoLib.Loconet.PkSecurityElem).Address)
         End Get
         Set(ByVal Value As Short)
-            CType(_objWrappedClass, RRAutoLib.Loconet.PkSecurityElem).Address = Value
+            CType(_objWrappedClass, RRAutoLib.Loconet.PkSecurityElem).Address = CUShort(Value)
         End Set
     End Property
 

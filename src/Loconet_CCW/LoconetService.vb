@@ -25,7 +25,7 @@ Public Class LoconetService
   ''' Each instance owns its own underlying service, created with the instance. Every property and
   ''' method here passes straight through to it.
   ''' </summary>
-  Private _objLoconetService As New RRAutoLib.Loconet.LoconetService
+  Friend _objLoconetService As New RRAutoLib.Loconet.LoconetService
 
 #Region " Events "
 
@@ -130,8 +130,8 @@ Public Class LoconetService
       Case TypeOf objPacket Is Loconet.PkSlotUnlink
         RaiseEvent RxPacket(New PkSlotUnlink(TryCast(objPacket, Loconet.PkSlotUnlink)))
 
-      Case TypeOf objPacket Is Loconet.PkStatus
-        RaiseEvent RxPacket(New PkStatus(TryCast(objPacket, Loconet.PkStatus)))
+      Case TypeOf objPacket Is Loconet.PkSlotStatus
+        RaiseEvent RxPacket(New PkStatus(TryCast(objPacket, Loconet.PkSlotStatus)))
 
       Case TypeOf objPacket Is Loconet.PkLongAck
         RaiseEvent RxPacket(New PkLongAck(TryCast(objPacket, Loconet.PkLongAck)))

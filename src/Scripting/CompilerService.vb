@@ -79,7 +79,7 @@ Partial Public Module CompilerService
             If objScript.Script <> Nothing Then
                 ' Each user line becomes exactly one generated line. This one-to-one mapping is
                 ' what makes the line subtraction in ParseMarker correct.
-                strScriptLines = objScript.Script.Split(ControlChars.Lf)
+                strScriptLines = objScript.Script.Replace(vbCrLf, vbLf).Split(ControlChars.Lf)
                 For Each strScriptLine As String In strScriptLines
                     strScriptCode += $"            {strScriptLine}{vbCrLf}"
                 Next
@@ -109,7 +109,7 @@ Partial Public Module CompilerService
                           & $"            '•StepScriptUserCode-{objScript.ID.ToString("N")}{vbCrLf}"
 
             If objScript.Script <> Nothing Then
-                strScriptLines = objScript.Script.Split(ControlChars.Lf)
+                strScriptLines = objScript.Script.Replace(vbCrLf, vbLf).Split(ControlChars.Lf)
                 For Each strScriptLine As String In strScriptLines
                     strScriptCode += $"                {strScriptLine}{vbCrLf}"
                 Next
@@ -139,7 +139,7 @@ Partial Public Module CompilerService
                           & $"        '•GlobalScriptUserCode-{objScript.ID.ToString("N")}{vbCrLf}"
 
             If objScript.Script <> Nothing Then
-                strScriptLines = objScript.Script.Split(ControlChars.Lf)
+                strScriptLines = objScript.Script.Replace(vbCrLf, vbLf).Split(ControlChars.Lf)
                 For Each strScriptLine As String In strScriptLines
                     strScriptCode += $"        {strScriptLine}{vbCrLf}"
                 Next
@@ -282,9 +282,8 @@ Partial Public Module CompilerService
 
         Using objStream As New IO.MemoryStream
             For Each objDiagnostic In objCompilation.Emit(objStream).Diagnostics.Where(Function(d) d.Severity = Microsoft.CodeAnalysis.DiagnosticSeverity.Error)
-                With objDiagnostic.Location.GetLineSpan.StartLinePosition
-                    objErrors.Add(New ScriptError With {.Line = .Line + 1, .Column = .Character + 1, .ErrorText = objDiagnostic.GetMessage})
-                End With
+                Dim sctPosition = objDiagnostic.Location.GetLineSpan.StartLinePosition
+                objErrors.Add(New ScriptError With {.Line = sctPosition.Line + 1, .Column = sctPosition.Character + 1, .ErrorText = objDiagnostic.GetMessage})
             Next
 
             If objErrors.Count > 0 Then

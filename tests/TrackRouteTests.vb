@@ -1,0 +1,161 @@
+Imports RRAutoLib.CTC
+
+''' <summary>
+''' Turnouts (Track with its PkStatesList) and routes, on the stand-in at COM3.
+''' </summary>
+<Collection("COM3")>
+Public Class TrackRouteTests
+    Implements IDisposable
+
+    Private ReadOnly _objMessages As New List(Of String)
+    Private ReadOnly _objStation As CommandStation = CommandStation.Find("COM3")
+
+    Public Sub New()
+        If CtcService.IsStarted Then CtcService.Stop()
+        CtcService.SimulationMode = False
+        CtcService.LoconetService.ComPort = 3
+        _objStation.Reset()
+        For Each objObject As CtcObjectBase In CtcService.Routes.Cast(Of CtcObjectBase).Concat(CtcService.Tracks).ToList
+            objObject.DeleteSelf()
+        Next
+        AddHandler CtcService.MessagePosted, AddressOf OnMessage
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If CtcService.IsStarted Then CtcService.Stop()
+        RemoveHandler CtcService.MessagePosted, AddressOf OnMessage
+    End Sub
+
+    Private Sub OnMessage(enuCat As CtcService.MessageCat, strMessage As String)
+        SyncLock _objMessages
+            _objMessages.Add(strMessage)
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' The packets written to the command station after the first intSkip, without their checksums.
+    ''' </summary>
+    Private Function Written(Optional intSkip As Integer = 0) As List(Of String)
+        SyncLock _objStation.Written
+            Return _objStation.Written.Skip(intSkip).Select(Function(b) BitConverter.ToString(b, 0, b.Length - 1)).ToList
+        End SyncLock
+    End Function
+
+    Private Shared Function Hex(objState As PkStatesList.State) As List(Of String)
+        Return objState.Select(Function(p) BitConverter.ToString(p.Bytes, 0, p.Bytes.Length - 1)).ToList
+    End Function
+
+    ''' <summary>
+    ''' A turnout: Straight (one packet, active) and Diverging (two packets: coil on, coil off).
+    ''' </summary>
+    Private Shared Function AddTurnout(srtAddress As UShort) As Track
+        Dim objTrack As New Track(Track.TrackType.TurnoutLeft, 3)
+        objTrack.States.Add(Track.TrackState.Straight, "Straight", New PkSetSwitch(srtAddress, SwitchState.Straight, OnOff.On))
+        objTrack.States.Add(Track.TrackState.Diverging, "Diverging", New PkSetSwitch(srtAddress, SwitchState.Thrown, OnOff.On), New PkSetSwitch(srtAddress, SwitchState.Thrown, OnOff.Off))
+        CtcService.Tracks.Add(objTrack)
+        Return objTrack
+    End Function
+
+    Private Shared Function AddRoute(ParamArray objaElements() As Route.RouteElement) As Route
+        Dim objRoute As New Route
+        For Each objElement In objaElements
+            objRoute.RouteElements.Add(objElement)
+        Next
+        CtcService.Routes.Add(objRoute)
+        Return objRoute
+    End Function
+
+    <Fact>
+    Public Async Function PressAndRelease_StepTurnoutToNextStateAndSendItsPackets() As Task
+        Dim objTrack As Track = AddTurnout(5)
+        CtcService.Start()
+        Dim intSent As Integer = Written.Count
+
+        Assert.True(Await objTrack.Press())
+        Assert.Equal(intSent, Written.Count)
+        Assert.True(Await objTrack.Release())
+        Assert.Equal("Diverging", objTrack.State.Name)
+        Assert.Equal(PkStatesList.StateDisposition.Set, objTrack.States.Disposition)
+        Assert.Equal(Hex(objTrack.States("Diverging")), Written(intSent))
+
+        ' After the last state comes the first.
+        Assert.True(Await objTrack.Release())
+        Assert.Equal("Straight", objTrack.State.Name)
+    End Function
+
+    <Fact>
+    Public Async Function SetStateByName_SendsItsPackets_UnknownNameSendsNothing() As Task
+        Dim objTrack As Track = AddTurnout(7)
+        CtcService.Start()
+        Dim intSent As Integer = Written.Count
+
+        Assert.True(Await objTrack.SetState("Diverging"))
+        Assert.Equal(Hex(objTrack.States("Diverging")), Written(intSent))
+
+        intSent = Written.Count
+        Assert.False(Await objTrack.SetState("Reverse"))
+        Assert.Empty(Written(intSent))
+        Assert.Equal("Diverging", objTrack.State.Name)
+        Assert.Contains($"[{objTrack}] has no state [Reverse]. Action aborted.", _objMessages)
+    End Function
+
+    <Fact>
+    Public Async Function Route_LocksItsTurnouts_RefusesConflictsAndUnlockOfUnlocked() As Task
+        Dim objFirst As Track = AddTurnout(5), objSecond As Track = AddTurnout(6)
+        Dim objPlain As New Track(Track.TrackType.TrackStraight, 3)
+        CtcService.Tracks.Add(objPlain)
+        Dim objRoute As Route = AddRoute(New Route.RouteElement(objFirst, Track.TrackState.Diverging),
+                                         New Route.RouteElement(objSecond, Track.TrackState.Diverging),
+                                         New Route.RouteElement(objPlain, Track.TrackState.NoState))
+        Dim objByTurnout As Route = AddRoute(New Route.RouteElement(objSecond, Track.TrackState.Straight))
+        Dim objByTrack As Route = AddRoute(New Route.RouteElement(objPlain, Track.TrackState.NoState))
+        CtcService.Start()
+        Dim intSent As Integer = Written.Count
+
+        Assert.True(Await objRoute.Lock())
+        Assert.Equal(Route.RouteState.Locked, objRoute.State)
+        For Each objTrack In {objFirst, objSecond}
+            Assert.Equal("Diverging", objTrack.State.Name)
+            Assert.Equal(PkStatesList.StateDisposition.Locked, objTrack.States.Disposition)
+        Next
+        Assert.Equal(Hex(objFirst.States("Diverging")).Concat(Hex(objSecond.States("Diverging"))).OrderBy(Function(s) s), Written(intSent).OrderBy(Function(s) s))
+
+        ' A route sharing a locked turnout or a plain track of the locked route, or a direct set of a locked turnout
+        Assert.False(Await objByTurnout.Lock())
+        Assert.Contains($"[{objByTurnout}] contains turnouts that could not be set. Action aborted.", _objMessages)
+        Assert.False(Await objByTrack.Set())
+        Assert.Contains($"[{objByTrack}] contains tracks in conflict with other routes. Action aborted.", _objMessages)
+        Assert.False(Await objSecond.SetState("Straight"))
+        Assert.Equal("Diverging", objSecond.State.Name)
+
+        Assert.True(Await objRoute.Unlock())
+        Assert.Equal(Route.RouteState.Unlocked, objRoute.State)
+        Assert.Equal(PkStatesList.StateDisposition.Set, objSecond.States.Disposition)
+        Assert.False(Await objRoute.Unlock())
+        Assert.Contains($"[{objRoute}] is already unlocked. Action aborted.", _objMessages)
+
+        ' Once unlocked, the other route sets the shared turnout and leaves it Set.
+        Assert.True(Await objByTurnout.Set())
+        Assert.Equal("Straight", objSecond.State.Name)
+        Assert.Equal(PkStatesList.StateDisposition.Set, objSecond.States.Disposition)
+        Assert.Equal(Route.RouteState.Unlocked, objByTurnout.State)
+    End Function
+
+    <Fact>
+    Public Async Function Route_RefusesActionWhilePending() As Task
+        Dim objRoute As Route = AddRoute(New Route.RouteElement(AddTurnout(5), Track.TrackState.Diverging))
+        CtcService.Start()
+
+        ' Both calls run on the CTC thread: the first waits for its packets' echoes, so the second finds it pending.
+        Dim objResults As New TaskCompletionSource(Of Boolean())
+        CtcService.Execute(Async Sub()
+                               Dim tskFirst As Task(Of Boolean) = objRoute.Lock()
+                               Dim tskSecond As Task(Of Boolean) = objRoute.Lock()
+                               objResults.SetResult({Await tskFirst, Await tskSecond})
+                           End Sub)
+        Assert.Equal({True, False}, Await objResults.Task)
+        Assert.Contains($"[{objRoute}] is in a pending state. Action aborted.", _objMessages)
+        Assert.Equal(Route.RouteState.Locked, objRoute.State)
+    End Function
+
+End Class
