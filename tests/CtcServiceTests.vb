@@ -4,7 +4,7 @@ Imports RRAutoLib.CTC
 ''' <summary>
 ''' CtcService: start/stop, the CTC thread, guards, default names, save and load.
 ''' </summary>
-<Collection("CtcService")>
+<Collection("COM3")>
 Public Class CtcServiceTests
     Implements IDisposable
 

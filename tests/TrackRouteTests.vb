@@ -158,4 +158,30 @@ Public Class TrackRouteTests
         Assert.Equal(Route.RouteState.Locked, objRoute.State)
     End Function
 
+    <Fact>
+    Public Async Function SaveAndLoad_KeepRouteLengthAndRestoreLockedRoute() As Task
+        Dim objTrack As Track = AddTurnout(5)
+        Dim objRoute As Route = AddRoute(New Route.RouteElement(objTrack, Track.TrackState.Diverging))
+        objRoute.Length = 40000
+        Dim objDefinition As New IO.MemoryStream
+        CtcService.Save(objDefinition, SerializationContent.Definition)
+        CtcService.Start()
+        Assert.True(Await objRoute.Lock())
+        CtcService.Stop()
+        Dim objState As New IO.MemoryStream
+        CtcService.Save(objState, SerializationContent.State)
+
+        objRoute.DeleteSelf()
+        objTrack.DeleteSelf()
+        objDefinition.Position = 0
+        CtcService.Load(objDefinition, SerializationContent.Definition)
+        Dim objLoaded As Route = CtcService.Routes(objRoute.ID)
+        Assert.Equal(40000, CInt(objLoaded.Length))
+        Assert.Equal(Route.RouteState.Unlocked, objLoaded.State)
+        objState.Position = 0
+        CtcService.Load(objState, SerializationContent.State)
+        Assert.Equal(Route.RouteState.Locked, objLoaded.State)
+        Assert.Equal(PkStatesList.StateDisposition.Locked, objLoaded.RouteElements(0).Track.States.Disposition)
+    End Function
+
 End Class

@@ -128,7 +128,7 @@ Namespace CTC
                 Case StateDisposition.Pending
                     CtcService.PostMessage(CtcService.MessageCat.Error, $"[{_objParent}] is in a pending disposition. Action aborted.")
                     Return Task.FromResult(False)
-                Case 99
+                Case StateDisposition.Locked
                     CtcService.PostMessage(CtcService.MessageCat.Native, $"[{_objParent}] is locked. Action aborted.")
                     Return Task.FromResult(False)
             End Select

@@ -54,7 +54,7 @@ Namespace CTC
         Catch
           CtcService.CompatibilityMode = True
         End Try
-        _srtLength = info.GetInt16("Length")
+        _srtLength = info.GetUInt16("Length")
         _objRouteElements = DirectCast(info.GetValue("RouteElements", GetType(Object)), RouteElementList)
 
       Case SerializationContent.State
