@@ -25,12 +25,6 @@ Namespace Scripting
             Next
         End Sub
 
-        Public ReadOnly Property EventNames As String()
-            Get
-                Return _objEvents.Keys.ToArray
-            End Get
-        End Property
-
         ''' <summary>
         ''' Binds a script's handler, under the script's name, to one of the owner's events.
         ''' </summary>
