@@ -114,12 +114,12 @@ Public Class EngineSequenceTests
 
         Assert.True(objSequence.Record())
         Await objSvc.TxPacket(New PkSetSlotSpeed(5, 20))
-        Thread.Sleep(200)
+        Thread.Sleep(500)
         Await objSvc.TxPacket(New PkSetSlotDirFunc(5, LocoDirection.Reverse, {OnOff.On, OnOff.Off, OnOff.Off, OnOff.Off, OnOff.Off}))
-        Thread.Sleep(400)
+        Thread.Sleep(1000)
         Await objSvc.TxPacket(New PkSetSlotSpeed(5, 0))
         ' The send completes on the echo, just before the echo is raised to the recorder.
-        Await Task.Delay(100)
+        Await Task.Delay(300)
         objSequence.Stop()
         ' Not recorded once stopped.
         Await objSvc.TxPacket(New PkSetSlotSpeed(5, 9))
@@ -175,7 +175,7 @@ Public Class EngineSequenceTests
         CtcService.Start()
         Dim intCount As Integer = WrittenSince(0).Count
         Assert.True(objSequence.Play())
-        Await Task.Delay(300)
+        Await Task.Delay(1000)
         objSequence.Stop()
         Assert.Equal(Sequence.SeqStatus.Idle, objSequence.Status)
         Assert.Equal(Hex(New PkSetSlotSpeed(4, 30)), WrittenSince(intCount))

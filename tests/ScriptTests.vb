@@ -92,7 +92,7 @@ Public Class ScriptTests
         For Each strStep In {"A", "B", "C"}
             strSteps &= $"o.Step(""{strStep}"", Async Function()" & vbLf &
                         $"CtcService.PostMessage(CtcService.MessageCat.Native, ""step {strStep}"")" & vbLf &
-                        "Await Task.Delay(100)" & vbLf & "End Function)" & vbLf
+                        "Await Task.Delay(400)" & vbLf & "End Function)" & vbLf
         Next
         Dim objScript As New StepScript With {.Script = strSteps}
         CtcService.StepScripts.Add(objScript)

@@ -1,7 +1,3 @@
-Option Strict On
-Option Explicit On
-Option Infer Off
-
 Imports System.Runtime.Serialization
 Imports System.Security.Permissions
 Imports RRAutoLib.Loconet

@@ -45,7 +45,7 @@ Namespace CTC
             'Serialization Content Filter
             Select Case CtcService.SerializationContent
                 Case SerializationContent.Definition
-                    ' Items are read only for Configuration content. The key must match the
+                    ' Items are read only for Definition content. The key must match the
                     ' "SeqItems" key written in GetObjectData.
                     _objSeqItems = CType(info.GetValue("SeqItems", GetType(Object)), List(Of SeqItem))
             End Select

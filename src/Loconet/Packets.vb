@@ -247,6 +247,8 @@ End Class
             Return SourceSlot
         End Get
         Set(ByVal Value As Byte)
+            ' A null move (a slot to itself, marking it in use) stays a null move.
+            If DestSlot = SourceSlot Then DestSlot = Value
             SourceSlot = Value
         End Set
     End Property
