@@ -3,6 +3,7 @@ Imports Ccw = RRAutoLib.Loconet_CCW
 ''' <summary>The COM wrappers (Loconet_CCW) used as plain .NET classes, on the LocoNet interface stand-in.</summary>
 <Collection("COM3")>
 Public Class CcwTests
+    Inherits CtcTestBase
 
     ' A whole packet: the given bytes and their checksum.
     Private Shared Function Pk(ParamArray bytData() As Byte) As Byte()
@@ -13,17 +14,9 @@ Public Class CcwTests
         Return bytData.Concat({bytChk}).ToArray
     End Function
 
-    Private Shared Sub WaitFor(fncDone As Func(Of Boolean))
-        Dim objWatch = Stopwatch.StartNew
-        While Not fncDone() AndAlso objWatch.ElapsedMilliseconds < 3000
-            Thread.Sleep(10)
-        End While
-        Assert.True(fncDone())
-    End Sub
-
-    Private Shared Function WasWritten(objStation As CommandStation, bytaPacket() As Byte) As Boolean
-        SyncLock objStation.Written
-            Return objStation.Written.Any(Function(b) b.SequenceEqual(bytaPacket))
+    Private Function WasWritten(bytaPacket() As Byte) As Boolean
+        SyncLock _objStation.Written
+            Return _objStation.Written.Any(Function(b) b.SequenceEqual(bytaPacket))
         End SyncLock
     End Function
 
@@ -35,8 +28,6 @@ Public Class CcwTests
 
     <Fact>
     Public Sub ServiceWrapperSendsWrappersAndRaisesThemOnReceive()
-        Dim objStation = CommandStation.Find("COM3")
-        objStation.Reset()
         Dim objService As New Ccw.LoconetService With {.ComPort = 3}
         Dim objaRx As New List(Of Object)
         AddHandler objService.RxPacket, Sub(objPacket)
@@ -53,9 +44,9 @@ Public Class CcwTests
             objService.TxPacket(objSwitch)
             objService.TxPriorityPacket(New Ccw.PkSetPowerOn)
             objService.TxPriorityBufferedSpeed(5, 40)
-            WaitFor(Function() WasWritten(objStation, Pk(&HB0, &H5, &H31)) AndAlso
-                               WasWritten(objStation, Pk(&H83)) AndAlso
-                               WasWritten(objStation, Pk(&HA0, 5, 40)))
+            WaitFor(Function() WasWritten(Pk(&HB0, &H5, &H31)) AndAlso
+                               WasWritten(Pk(&H83)) AndAlso
+                               WasWritten(Pk(&HA0, 5, 40)))
             WaitFor(Function() Received(Of Ccw.PkSetSwitch)(objaRx).Any(Function(p) p.ID = objSwitch.ID))
 
             ' A reply's ReqID is the ID of the request it was matched to.
@@ -69,9 +60,9 @@ Public Class CcwTests
             Assert.Throws(Of ApplicationException)(Sub() objService.TxPriorityPacket("B0 05 31"))
 
             ' Layout reports come in as the matching wrapper types.
-            objStation.Inject(Pk(&HB2, &H5, &H50))
-            objStation.Inject(Pk(&HB1, &H5, &H30))
-            objStation.Inject(Pk(&HE7, &HE, 5, &H33, 3, 0, 0, 7, 0, 0, 0, 0, 0))
+            _objStation.Inject(Pk(&HB2, &H5, &H50))
+            _objStation.Inject(Pk(&HB1, &H5, &H30))
+            _objStation.Inject(Pk(&HE7, &HE, 5, &H33, 3, 0, 0, 7, 0, 0, 0, 0, 0))
             WaitFor(Function() Received(Of Ccw.PkInput)(objaRx).Any AndAlso Received(Of Ccw.PkSwitchInput)(objaRx).Any AndAlso
                                Received(Of Ccw.PkLocoSlot)(objaRx).Any(Function(p) p.Slot = 5 AndAlso p.Address = 3))
         Finally

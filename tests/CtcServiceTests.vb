@@ -6,63 +6,11 @@ Imports RRAutoLib.CTC
 ''' </summary>
 <Collection("COM3")>
 Public Class CtcServiceTests
-    Implements IDisposable
-
-    Private ReadOnly _objMessages As New List(Of String)
-    Private ReadOnly _objStation As CommandStation = CommandStation.Find("COM3")
-
-    Public Sub New()
-        If CtcService.IsStarted Then CtcService.Stop()
-        CtcService.SimulationMode = False
-        CtcService.LoconetService.ComPort = 3
-        _objStation.Reset()
-        Dim objaLists As IEnumerable(Of CtcObjectBase)() = {CtcService.Tracks, CtcService.Blocks, CtcService.Routes,
-            CtcService.Sensors, CtcService.Signals, CtcService.Accessories, CtcService.Labels, CtcService.Buttons,
-            CtcService.Engines, CtcService.Sequences, CtcService.EventScripts, CtcService.StepScripts, CtcService.GlobalScripts}
-        For Each objObject In objaLists.SelectMany(Function(l) l).ToList
-            objObject.DeleteSelf()
-        Next
-        AddHandler CtcService.MessagePosted, AddressOf OnMessage
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If CtcService.IsStarted Then CtcService.Stop()
-        RemoveHandler CtcService.MessagePosted, AddressOf OnMessage
-    End Sub
-
-    Private Sub OnMessage(enuCat As CtcService.MessageCat, strMessage As String)
-        SyncLock _objMessages
-            _objMessages.Add(strMessage)
-        End SyncLock
-    End Sub
-
-    Private Function Written() As List(Of String)
-        SyncLock _objStation.Written
-            Return _objStation.Written.Select(Function(b) BitConverter.ToString(b, 0, b.Length - 1)).ToList
-        End SyncLock
-    End Function
-
-    ''' <summary>
-    ''' A packet's bytes without the checksum, which is set when it is sent.
-    ''' </summary>
-    Private Shared Function Hex(objPacket As Packet) As String
-        Return BitConverter.ToString(objPacket.Bytes, 0, objPacket.Bytes.Length - 1)
-    End Function
-
-    ''' <summary>
-    ''' A turnout at switch address 5, Straight (active) and Diverging.
-    ''' </summary>
-    Private Shared Function AddTurnout() As Track
-        Dim objTrack As New Track(Track.TrackType.TurnoutLeft, 3)
-        objTrack.States.Add(Track.TrackState.Straight, "Straight", New PkSetSwitch(5, SwitchState.Straight, OnOff.On))
-        objTrack.States.Add(Track.TrackState.Diverging, "Diverging", New PkSetSwitch(5, SwitchState.Thrown, OnOff.On))
-        CtcService.Tracks.Add(objTrack)
-        Return objTrack
-    End Function
+    Inherits CtcTestBase
 
     <Fact>
     Public Sub StartOnStandIn_BroadcastsStatesQueriesSensorsAndStops()
-        AddTurnout()
+        AddTurnout(5)
         CtcService.Start()
         Assert.True(CtcService.IsStarted)
         Assert.True(CtcService.LoconetService.IsStarted)
@@ -74,8 +22,8 @@ Public Class CtcServiceTests
             Next
         Next
         Assert.Equal(objExpected, Written())
-        Assert.Contains("Broadcast states completed.", _objMessages)
-        Assert.Contains("Query sensors completed.", _objMessages)
+        Assert.Contains("Broadcast states completed.", Messages())
+        Assert.Contains("Query sensors completed.", Messages())
 
         CtcService.Stop()
         Assert.False(CtcService.IsStarted)
@@ -84,7 +32,7 @@ Public Class CtcServiceTests
 
     <Fact>
     Public Sub SimulationMode_StartsWithoutLoconetAndRecordsStates()
-        Dim objTrack As Track = AddTurnout()
+        Dim objTrack As Track = AddTurnout(5)
         CtcService.LoconetService.ComPort = 9
         CtcService.SimulationMode = True
         CtcService.Start()
@@ -98,7 +46,7 @@ Public Class CtcServiceTests
 
     <Fact>
     Public Sub CallFromOtherThread_RunsOnCtcThreadAndAwaitContinuesThere()
-        Dim objTrack As Track = AddTurnout()
+        Dim objTrack As Track = AddTurnout(5)
         CtcService.Start()
         Assert.False(CtcService.IsCurrentThread)
         Assert.True(objTrack.SetState(Track.TrackState.Diverging).Result)
@@ -113,7 +61,7 @@ Public Class CtcServiceTests
                                objTcs.SetResult({blnBefore, CtcService.IsCurrentThread})
                            End Sub)
         Assert.Equal({True, True}, objTcs.Task.Result)
-        Assert.Contains("boom", _objMessages)
+        Assert.Contains("boom", Messages())
 
         ' A received packet is raised on the CTC thread.
         Dim objRx As New TaskCompletionSource(Of Boolean)
@@ -127,7 +75,7 @@ Public Class CtcServiceTests
 
     <Fact>
     Public Sub Guards_StoppedRefusesOperationsStartedRefusesDefinitionChanges()
-        Dim objTrack As Track = AddTurnout()
+        Dim objTrack As Track = AddTurnout(5)
         Assert.Throws(Of CtcIsStoppedException)(Sub() objTrack.Press())
         Assert.Throws(Of CtcIsStoppedException)(Sub() CtcService.Stop())
 
@@ -142,13 +90,11 @@ Public Class CtcServiceTests
 
     <Fact>
     Public Sub AddAndDelete_GiveDefaultNamesAndRemoveAssociations()
-        Dim objFirst As Track = AddTurnout()
-        Dim objSecond As Track = AddTurnout()
+        Dim objFirst As Track = AddTurnout(5)
+        Dim objSecond As Track = AddTurnout(5)
         Dim intFirst As Integer = CInt(objFirst.DefaultName.Substring(5))
         Assert.Equal("Track" & intFirst, objFirst.Name)
         Assert.Equal("Track" & (intFirst + 1), objSecond.Name)
-        objSecond.Name = "West"
-        Assert.Equal("West", objSecond.Name)
 
         Dim objRoute As New Route
         CtcService.Routes.Add(objRoute)
@@ -157,6 +103,7 @@ Public Class CtcServiceTests
         Dim objBlock As New Block
         CtcService.Blocks.Add(objBlock)
         objFirst.Block = objBlock
+        objSecond.Block = objBlock
 
         objFirst.DeleteSelf()
         Assert.Equal(0, objRoute.RouteElements.Count)
@@ -167,7 +114,7 @@ Public Class CtcServiceTests
 
     <Fact>
     Public Sub SaveAndLoad_DefinitionGivesSameObjectsAndStateRestoresTurnout()
-        Dim objTrack As Track = AddTurnout()
+        Dim objTrack As Track = AddTurnout(5)
         objTrack.Name = "East"
         Dim objRoute As New Route
         CtcService.Routes.Add(objRoute)

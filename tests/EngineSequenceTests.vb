@@ -5,36 +5,7 @@ Imports RRAutoLib.CTC
 ''' Engines (binding LocoNet slots) and sequences (recording and playing LocoNet traffic) on the stand-in.
 ''' </summary>
 Public Class EngineSequenceTests
-    Implements IDisposable
-
-    Private ReadOnly _objStation As CommandStation = CommandStation.Find("COM3")
-
-    Public Sub New()
-        If CtcService.IsStarted Then CtcService.Stop()
-        CtcService.SimulationMode = False
-        CtcService.LoconetService.ComPort = 3
-        _objStation.Reset()
-        For Each objObject As CtcObjectBase In CtcService.Engines.Cast(Of CtcObjectBase).Concat(CtcService.Sequences).ToList
-            objObject.DeleteSelf()
-        Next
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If CtcService.IsStarted Then CtcService.Stop()
-    End Sub
-
-    Private Function WrittenSince(intCount As Integer) As List(Of String)
-        SyncLock _objStation.Written
-            Return _objStation.Written.Skip(intCount).Select(Function(b) BitConverter.ToString(b, 0, b.Length - 1)).ToList
-        End SyncLock
-    End Function
-
-    ''' <summary>
-    ''' The bytes of each packet but its checksum, which is set as it is sent.
-    ''' </summary>
-    Private Shared Function Hex(ParamArray objaPackets As Packet()) As List(Of String)
-        Return objaPackets.Select(Function(p) BitConverter.ToString(p.Bytes, 0, p.Bytes.Length - 1)).ToList
-    End Function
+    Inherits CtcTestBase
 
     Private Shared Function StartWithEngine(Optional srtAddress As UShort = 3) As Engine
         Dim objEngine As New Engine With {.Address = srtAddress}
@@ -51,11 +22,11 @@ Public Class EngineSequenceTests
         ' A reset station gives address 3 the first free slot.
         Assert.Equal(CByte(1), objEngine.Slot)
 
-        Dim intCount As Integer = WrittenSince(0).Count
+        Dim intCount As Integer = Written.Count
         Assert.Equal(Engine.UnbindSlotResult.Unbound, Await objEngine.UnbindSlot(True))
         Assert.False(objEngine.IsBound)
-        Assert.Equal(Hex(New PkSetSlotSpeed(1, 0), New PkSlotStatus(1, SlotActivity.Idle, ConsistType.NoConsist, SpeedSteps.Dcc128),
-                         New PkSlotMove(1, 0)), WrittenSince(intCount))
+        Assert.Equal({Hex(New PkSetSlotSpeed(1, 0)), Hex(New PkSlotStatus(1, SlotActivity.Idle, ConsistType.NoConsist, SpeedSteps.Dcc128)),
+                      Hex(New PkSlotMove(1, 0))}, Written(intCount))
     End Function
 
     <Fact>
@@ -90,10 +61,10 @@ Public Class EngineSequenceTests
     Public Async Function Engine_StopReleasesBoundEngines_SimulationSendsNothing() As Task
         Dim objEngine As Engine = StartWithEngine()
         Assert.True(Await objEngine.BindSlot(False))
-        Dim intCount As Integer = WrittenSince(0).Count
+        Dim intCount As Integer = Written.Count
         CtcService.Stop()
         Assert.False(objEngine.IsBound)
-        Assert.Equal(Hex(New PkSlotMove(1, 0)).Single, WrittenSince(intCount).Last)
+        Assert.Equal(Hex(New PkSlotMove(1, 0)), Written(intCount).Last)
 
         _objStation.Reset()
         CtcService.SimulationMode = True
@@ -102,7 +73,7 @@ Public Class EngineSequenceTests
         Assert.True(objEngine.IsBound)
         Assert.Equal(Engine.UnbindSlotResult.Unbound, Await objEngine.UnbindSlot(False))
         Assert.False(objEngine.IsBound)
-        Assert.Empty(WrittenSince(0))
+        Assert.Empty(Written())
     End Function
 
     <Fact>
@@ -132,7 +103,7 @@ Public Class EngineSequenceTests
         Dim objPlayed As New List(Of Packet)
         Dim delHandler As LoconetService.RxPacketOnWorkerThreadEventHandler = Sub(p) If p.IsEchoe Then objPlayed.Add(p)
         AddHandler objSvc.RxPacketOnWorkerThread, delHandler
-        Dim intCount As Integer = WrittenSince(0).Count
+        Dim intCount As Integer = Written.Count
         Assert.True(objSequence.Play())
         Assert.False(objSequence.Record())
         Assert.Equal(Sequence.SeqStatus.Playing, objSequence.Status)
@@ -140,8 +111,8 @@ Public Class EngineSequenceTests
         Await Task.Delay(100)
         RemoveHandler objSvc.RxPacketOnWorkerThread, delHandler
 
-        Assert.Equal(Hex(New PkSetSlotSpeed(7, 20), New PkSetSlotDirFunc(7, LocoDirection.Reverse, {OnOff.On, OnOff.Off, OnOff.Off, OnOff.Off, OnOff.Off}),
-                         New PkSetSlotSpeed(7, 0)), WrittenSince(intCount))
+        Assert.Equal({Hex(New PkSetSlotSpeed(7, 20)), Hex(New PkSetSlotDirFunc(7, LocoDirection.Reverse, {OnOff.On, OnOff.Off, OnOff.Off, OnOff.Off, OnOff.Off})),
+                      Hex(New PkSetSlotSpeed(7, 0))}, Written(intCount))
         For i As Integer = 1 To 2
             Dim dblRecorded As Double = objItems(i).Time - objItems(i - 1).Time
             Dim dblPlayed As Double = objPlayed(i).TimeStamp - objPlayed(i - 1).TimeStamp
@@ -169,16 +140,16 @@ Public Class EngineSequenceTests
         Assert.Equal(CUShort(1234), objEngine.Address)
         Assert.True(objEngine.AutoBindInOpr)
         objSequence = CtcService.Sequences.Single
-        Assert.Equal(Hex(New PkSetSlotSpeed(4, 30), New PkSetSlotSpeed(4, 0)), Hex(objSequence.GetItems.Select(Function(i) i.Packet).ToArray))
+        Assert.Equal({Hex(New PkSetSlotSpeed(4, 30)), Hex(New PkSetSlotSpeed(4, 0))}, objSequence.GetItems.Select(Function(i) Hex(i.Packet)))
 
         ' Stop ends a playback between its items.
         CtcService.Start()
-        Dim intCount As Integer = WrittenSince(0).Count
+        Dim intCount As Integer = Written.Count
         Assert.True(objSequence.Play())
         Await Task.Delay(1000)
         objSequence.Stop()
         Assert.Equal(Sequence.SeqStatus.Idle, objSequence.Status)
-        Assert.Equal(Hex(New PkSetSlotSpeed(4, 30)), WrittenSince(intCount))
+        Assert.Equal({Hex(New PkSetSlotSpeed(4, 30))}, Written(intCount))
     End Function
 
 End Class

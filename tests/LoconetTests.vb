@@ -6,35 +6,27 @@ Imports System.Runtime.Serialization.Formatters.Binary
 ''' <summary>The LocoNet layer: packets, and LoconetService on the stand-in's COM3.</summary>
 <Collection("COM3")>
 Public Class LoconetTests
+    Inherits CtcTestBase
 
-    Private Shared ReadOnly _objStation As CommandStation = CommandStation.Find("COM3")
+    Private ReadOnly _lstReceived As New List(Of Packet)
+    Private _objService As LoconetService
 
-    Private Shared Function StartService(lstReceived As List(Of Packet)) As LoconetService
-        _objStation.Reset()
-        Dim objService As New LoconetService With {.ComPort = 3}
-        AddHandler objService.RxPacketOnWorkerThread, Sub(objPacket)
-                                                          SyncLock lstReceived
-                                                              lstReceived.Add(objPacket)
-                                                          End SyncLock
-                                                      End Sub
-        objService.Start()
-        Return objService
+    ''' <summary>A LoconetService on COM3 that adds what it receives to _lstReceived; stopped after the test.</summary>
+    Private Function StartService() As LoconetService
+        _objService = New LoconetService With {.ComPort = 3}
+        AddHandler _objService.RxPacketOnWorkerThread, Sub(objPacket)
+                                                           SyncLock _lstReceived
+                                                               _lstReceived.Add(objPacket)
+                                                           End SyncLock
+                                                       End Sub
+        _objService.Start()
+        Return _objService
     End Function
 
-    Private Shared Function WaitFor(fncDone As Func(Of Boolean)) As Boolean
-        Dim objWatch As Stopwatch = Stopwatch.StartNew
-        Do Until fncDone()
-            If objWatch.ElapsedMilliseconds > 3000 Then Return False
-            Thread.Sleep(10)
-        Loop
-        Return True
-    End Function
-
-    Private Shared Function Written() As List(Of Byte())
-        SyncLock _objStation.Written
-            Return _objStation.Written.ToList
-        End SyncLock
-    End Function
+    Public Overrides Sub Dispose()
+        If _objService?.IsStarted Then _objService.Stop()
+        MyBase.Dispose()
+    End Sub
 
     Private Shared Function Funcs(ParamArray enuaFuncs() As OnOff) As OnOff()
         Return enuaFuncs
@@ -130,97 +122,76 @@ Public Class LoconetTests
         Assert.Equal({0, 35}, Enumerable.Range(0, 64).Where(Function(intOp) enuaOps(intOp) = SwitchState.Straight).ToArray)
 
         ' Injected, each decodes into its own type with the same fields.
-        Dim lstReceived As New List(Of Packet)
-        Dim objService As LoconetService = StartService(lstReceived)
-        Try
-            For Each objCase In lstCases
-                _objStation.Inject(objCase.Item1.Bytes)
-            Next
-            Assert.True(WaitFor(Function() lstReceived.Count >= lstCases.Count))
-            For intIdx As Integer = 0 To lstCases.Count - 1
-                Assert.IsType(lstCases(intIdx).Item1.GetType, lstReceived(intIdx))
-                Assert.Equal(lstCases(intIdx).Item1.ParmsDesc, lstReceived(intIdx).ParmsDesc)
-                Assert.False(lstReceived(intIdx).IsEchoe)
-            Next
-        Finally
-            objService.Stop()
-        End Try
+        StartService()
+        For Each objCase In lstCases
+            _objStation.Inject(objCase.Item1.Bytes)
+        Next
+        WaitFor(Function() _lstReceived.Count >= lstCases.Count)
+        For intIdx As Integer = 0 To lstCases.Count - 1
+            Assert.IsType(lstCases(intIdx).Item1.GetType, _lstReceived(intIdx))
+            Assert.Equal(lstCases(intIdx).Item1.ParmsDesc, _lstReceived(intIdx).ParmsDesc)
+            Assert.False(_lstReceived(intIdx).IsEchoe)
+        Next
     End Sub
 
     <Fact>
     Public Sub UnknownOpcodeAndCutOffPacketDecodeAsPkUnknown()
-        Dim lstReceived As New List(Of Packet)
-        Dim objService As LoconetService = StartService(lstReceived)
-        Try
-            _objStation.Inject(&H84, &H7B)          ' no such opcode
-            _objStation.Inject(&HB2, &H1)           ' an input report cut off by the next opcode
-            _objStation.Inject(&H83, &H7C)
-            Assert.True(WaitFor(Function() lstReceived.Count >= 3))
-            Dim objUnknown As PkUnknown = Assert.IsType(Of PkUnknown)(lstReceived(0))
-            Assert.Equal("Unknown packet type", objUnknown.Description)
-            Assert.Equal("84 7B", objUnknown.BytesToString)
-            Dim objCorrupt As PkUnknown = Assert.IsType(Of PkUnknown)(lstReceived(1))
-            Assert.Equal("Corrupt packet", objCorrupt.Description)
-            Assert.Equal("B2 01", objCorrupt.ParmsDesc)
-            Dim objClone As PkUnknown = Assert.IsType(Of PkUnknown)(objCorrupt.Clone)
-            Assert.Equal({"Corrupt packet", "B2 01"}, {objClone.Description, objClone.BytesToString})
-            Assert.IsType(Of PkSetPowerOn)(lstReceived(2))
-        Finally
-            objService.Stop()
-        End Try
+        StartService()
+        _objStation.Inject(&H84, &H7B)          ' no such opcode
+        _objStation.Inject(&HB2, &H1)           ' an input report cut off by the next opcode
+        _objStation.Inject(&H83, &H7C)
+        WaitFor(Function() _lstReceived.Count >= 3)
+        Dim objUnknown As PkUnknown = Assert.IsType(Of PkUnknown)(_lstReceived(0))
+        Assert.Equal("Unknown packet type", objUnknown.Description)
+        Assert.Equal("84 7B", objUnknown.BytesToString)
+        Dim objCorrupt As PkUnknown = Assert.IsType(Of PkUnknown)(_lstReceived(1))
+        Assert.Equal("Corrupt packet", objCorrupt.Description)
+        Assert.Equal("B2 01", objCorrupt.ParmsDesc)
+        Dim objClone As PkUnknown = Assert.IsType(Of PkUnknown)(objCorrupt.Clone)
+        Assert.Equal({"Corrupt packet", "B2 01"}, {objClone.Description, objClone.BytesToString})
+        Assert.IsType(Of PkSetPowerOn)(_lstReceived(2))
     End Sub
 
     <Fact>
     Public Async Function SentPacketCompletesOnItsEchoAndARequestGetsItsReply() As Task
-        Dim lstReceived As New List(Of Packet)
-        Dim objService As LoconetService = StartService(lstReceived)
-        Try
-            Dim objSwitch As New PkSetSwitch(12, SwitchState.Straight, OnOff.On)
-            Assert.True(Await objService.TxPacket(objSwitch))
-            Assert.True(objSwitch.IsEchoe)
-            Assert.Null(objSwitch.RxPacket)
-            Assert.True(WaitFor(Function() lstReceived.Count = 1))
-            Assert.Same(objSwitch, lstReceived(0))
+        Dim objService As LoconetService = StartService()
+        Dim objSwitch As New PkSetSwitch(12, SwitchState.Straight, OnOff.On)
+        Assert.True(Await objService.TxPacket(objSwitch))
+        Assert.True(objSwitch.IsEchoe)
+        Assert.Null(objSwitch.RxPacket)
+        WaitFor(Function() _lstReceived.Count = 1)
+        Assert.Same(objSwitch, _lstReceived(0))
 
-            Dim objRequest As New PkSetLocoAdr(1234) With {.Tag = "mine"}
-            Assert.True(Await objService.TxPacket(objRequest))
-            Dim objSlot As PkLocoSlot = Assert.IsType(Of PkLocoSlot)(objRequest.RxPacket)
-            Assert.Equal(1234, CInt(objSlot.Address))
-            Assert.Equal(SlotActivity.Common, objSlot.Activity)
-            Assert.Equal("mine", objSlot.Tag)
-            Assert.True(WaitFor(Function() lstReceived.Contains(objSlot)))
+        Dim objRequest As New PkSetLocoAdr(1234) With {.Tag = "mine"}
+        Assert.True(Await objService.TxPacket(objRequest))
+        Dim objSlot As PkLocoSlot = Assert.IsType(Of PkLocoSlot)(objRequest.RxPacket)
+        Assert.Equal(1234, CInt(objSlot.Address))
+        Assert.Equal(SlotActivity.Common, objSlot.Activity)
+        Assert.Equal("mine", objSlot.Tag)
+        WaitFor(Function() _lstReceived.Contains(objSlot))
 
-            ' The command station refuses the move: the long acknowledge is the reply.
-            _objStation.RefuseMoves = True
-            Dim objMove As New PkSlotMove(objSlot.Slot, 0)
-            Await objService.TxPacket(objMove)
-            Assert.Equal(LongAckType.MoveSlots, Assert.IsType(Of PkLongAck)(objMove.RxPacket).Type)
-        Finally
-            objService.Stop()
-        End Try
+        ' The command station refuses the move: the long acknowledge is the reply.
+        _objStation.RefuseMoves = True
+        Dim objMove As New PkSlotMove(objSlot.Slot, 0)
+        Await objService.TxPacket(objMove)
+        Assert.Equal(LongAckType.MoveSlots, Assert.IsType(Of PkLongAck)(objMove.RxPacket).Type)
     End Function
 
     <Fact>
     Public Async Function PriorityPacketsGoFirstAndPrioritySpeedCoalescesPerSlot() As Task
-        Dim lstReceived As New List(Of Packet)
-        Dim objService As LoconetService = StartService(lstReceived)
-        Try
-            ' An unanswered request holds the TX thread while the others queue.
-            _objStation.Answers = False
-            Dim tskRequest As Task(Of Boolean) = objService.TxPacket(New PkSetLocoAdr(3))
-            Assert.True(WaitFor(Function() Written.Count = 1))
-            Dim tskNormal As Task(Of Boolean) = objService.TxPacket(New PkSetSwitch(5, SwitchState.Thrown, OnOff.On))
-            Dim tskPriority As Task(Of Boolean) = objService.TxPriorityPacket(New PkSetPowerOn)
-            objService.TxPrioritySpeed(9, 10)
-            objService.TxPrioritySpeed(9, 20)
-            objService.TxPrioritySpeed(8, 30)
-            Assert.Equal({True, True, True}, Await Task.WhenAll(tskRequest, tskNormal, tskPriority))
-            Assert.True(WaitFor(Function() Written.Count = 5))
-            Assert.Equal({"BF", "83", "A0 09 14", "A0 08 1E", "B0"},
-                         Written.Select(Function(bytaPk) String.Join(" ", bytaPk.Take(If(bytaPk(0) = &HA0, 3, 1)).Select(Function(b) b.ToString("X2")))).ToArray)
-        Finally
-            objService.Stop()
-        End Try
+        Dim objService As LoconetService = StartService()
+        ' An unanswered request holds the TX thread while the others queue.
+        _objStation.Answers = False
+        Dim tskRequest As Task(Of Boolean) = objService.TxPacket(New PkSetLocoAdr(3))
+        WaitFor(Function() Written.Count = 1)
+        Dim tskNormal As Task(Of Boolean) = objService.TxPacket(New PkSetSwitch(5, SwitchState.Thrown, OnOff.On))
+        Dim tskPriority As Task(Of Boolean) = objService.TxPriorityPacket(New PkSetPowerOn)
+        objService.TxPrioritySpeed(9, 10)
+        objService.TxPrioritySpeed(9, 20)
+        objService.TxPrioritySpeed(8, 30)
+        Assert.Equal({True, True, True}, Await Task.WhenAll(tskRequest, tskNormal, tskPriority))
+        WaitFor(Function() Written.Count = 5)
+        Assert.Equal({"BF", "83", "A0-09-14", "A0-08-1E", "B0"}, Written.Select(Function(s) s.Substring(0, If(s.StartsWith("A0"), 8, 2))))
     End Function
 
     <Fact>
@@ -229,7 +200,7 @@ Public Class LoconetTests
         Assert.Contains("COM4", Assert.Throws(Of ApplicationException)(Sub() objService.Start()).Message)
         Assert.False(objService.IsStarted)
 
-        objService = StartService(New List(Of Packet))
+        objService = StartService()
         Assert.True(objService.IsStarted)
         objService.Stop()
         Assert.False(objService.IsStarted)
@@ -239,34 +210,26 @@ Public Class LoconetTests
 
     <Fact>
     Public Async Function ProgramAddressSendsItsThreeWrites() As Task
-        Dim objService As LoconetService = StartService(New List(Of Packet))
-        Try
-            Await PkDccProgram.ProgramAddress(objService, New PkSetLocoAdr(3), 1234)
-            Dim lstTasks As List(Of PkDccProgram) = Written.Select(Function(bytaPk)
-                                                                        Dim objTask As New PkDccProgram
-                                                                        bytaPk.CopyTo(objTask.Bytes, 0)
-                                                                        Return objTask
-                                                                    End Function).ToList
-            Assert.Equal({"Write=True Mode=OpsByteNoFeedback OpAdr=3 CV=17 Val=196 Reply=0",
-                          "Write=True Mode=OpsByteNoFeedback OpAdr=3 CV=18 Val=210 Reply=0",
-                          "Write=True Mode=OpsByteNoFeedback OpAdr=3 CV=29 Val=38 Reply=0"}, lstTasks.Select(Function(objTask) objTask.ParmsDesc).ToArray)
-        Finally
-            objService.Stop()
-        End Try
+        Dim objService As LoconetService = StartService()
+        Await PkDccProgram.ProgramAddress(objService, New PkSetLocoAdr(3), 1234)
+        Dim lstTasks As List(Of PkDccProgram) = _objStation.Written.Select(Function(bytaPk)
+                                                                                Dim objTask As New PkDccProgram
+                                                                                bytaPk.CopyTo(objTask.Bytes, 0)
+                                                                                Return objTask
+                                                                            End Function).ToList
+        Assert.Equal({"Write=True Mode=OpsByteNoFeedback OpAdr=3 CV=17 Val=196 Reply=0",
+                      "Write=True Mode=OpsByteNoFeedback OpAdr=3 CV=18 Val=210 Reply=0",
+                      "Write=True Mode=OpsByteNoFeedback OpAdr=3 CV=29 Val=38 Reply=0"}, lstTasks.Select(Function(objTask) objTask.ParmsDesc).ToArray)
     End Function
 
     <Fact>
     Public Async Function GetProgramEntryReturnsTheBoardsReply() As Task
-        Dim objService As LoconetService = StartService(New List(Of Packet))
-        Try
-            Dim objReply As PkLocoIO = Await PkLocoIO.GetProgramEntry(objService, &H51, 1, 2)
-            Assert.Equal(&H51, CInt(objReply.SourceID))
-            Assert.Equal({6, 6, 7, 8}, {CInt(objReply.Register), CInt(objReply(5)), CInt(objReply(6)), CInt(objReply(7))})
-            ' No board at another address: no reply.
-            Assert.Null(Await PkLocoIO.GetProgramEntry(objService, &H52, 1, 0))
-        Finally
-            objService.Stop()
-        End Try
+        Dim objService As LoconetService = StartService()
+        Dim objReply As PkLocoIO = Await PkLocoIO.GetProgramEntry(objService, &H51, 1, 2)
+        Assert.Equal(&H51, CInt(objReply.SourceID))
+        Assert.Equal({6, 6, 7, 8}, {CInt(objReply.Register), CInt(objReply(5)), CInt(objReply(6)), CInt(objReply(7))})
+        ' No board at another address: no reply.
+        Assert.Null(Await PkLocoIO.GetProgramEntry(objService, &H52, 1, 0))
     End Function
 
 End Class

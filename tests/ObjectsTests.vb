@@ -7,65 +7,10 @@ Imports RRAutoLib.CTC
 ''' </summary>
 <Collection("COM3")>
 Public Class ObjectsTests
-    Implements IDisposable
-
-    Private ReadOnly _objMessages As New List(Of String)
-    Private ReadOnly _objStation As CommandStation = CommandStation.Find("COM3")
-
-    Public Sub New()
-        If CtcService.IsStarted Then CtcService.Stop()
-        CtcService.SimulationMode = False
-        CtcService.LoconetService.ComPort = 3
-        _objStation.Reset()
-        Dim objaLists As IEnumerable(Of CtcObjectBase)() = {CtcService.Tracks, CtcService.Blocks, CtcService.Routes,
-            CtcService.Sensors, CtcService.Signals, CtcService.Accessories, CtcService.Labels, CtcService.Buttons,
-            CtcService.Engines, CtcService.Sequences, CtcService.EventScripts, CtcService.StepScripts, CtcService.GlobalScripts}
-        For Each objObject In objaLists.SelectMany(Function(l) l).ToList
-            objObject.DeleteSelf()
-        Next
-        AddHandler CtcService.MessagePosted, AddressOf OnMessage
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If CtcService.IsStarted Then CtcService.Stop()
-        CtcService.SimulationMode = False
-        RemoveHandler CtcService.MessagePosted, AddressOf OnMessage
-    End Sub
-
-    Private Sub OnMessage(enuCat As CtcService.MessageCat, strMessage As String)
-        SyncLock _objMessages
-            _objMessages.Add(enuCat.ToString & ": " & strMessage)
-        End SyncLock
-    End Sub
-
-    Private Function Messages() As List(Of String)
-        SyncLock _objMessages
-            Return _objMessages.ToList
-        End SyncLock
-    End Function
-
-    Private Function Written() As List(Of String)
-        SyncLock _objStation.Written
-            Return _objStation.Written.Select(Function(b) BitConverter.ToString(b, 0, b.Length - 1)).ToList
-        End SyncLock
-    End Function
-
-    ''' <summary>A packet's bytes without the checksum (set when it is sent).</summary>
-    Private Shared Function Hex(objPacket As Packet) As String
-        Return BitConverter.ToString(objPacket.Bytes, 0, objPacket.Bytes.Length - 1)
-    End Function
+    Inherits CtcTestBase
 
     Private Shared Function Switch(srtAddress As UShort, enuState As SwitchState) As PkSetSwitch
         Return New PkSetSwitch(srtAddress, enuState, OnOff.On)
-    End Function
-
-    Private Shared Function WaitFor(fncDone As Func(Of Boolean)) As Boolean
-        Dim objWatch As Stopwatch = Stopwatch.StartNew
-        Do Until fncDone()
-            If objWatch.ElapsedMilliseconds > 3000 Then Return False
-            Thread.Sleep(10)
-        Loop
-        Return True
     End Function
 
     ''' <summary>A signal with the aspects Stop, Approach and Clear, each one packet to switch address srtAddress.</summary>
@@ -114,17 +59,17 @@ Public Class ObjectsTests
         Dim objReport As New PkInput With {.Address = 100, .State = OnOff.On}
         _objStation.Inject(objReport.Bytes)
         _objStation.Inject(objReport.Bytes)
-        Assert.True(WaitFor(Function() intReported = 2 AndAlso intChanged = 1))
+        WaitFor(Function() intReported = 2 AndAlso intChanged = 1)
         Assert.Equal(OnOff.On, objInput.State)
         Assert.Equal(OnOff.Off, objOtherAddress.State)
         Assert.Equal(OnOff.Off, objOtherType.State)
-        Assert.Contains("Native: [Sensor." & objInput.Name & "] already set to [On].", Messages())
+        Assert.Contains("[Sensor." & objInput.Name & "] already set to [On].", Messages(CtcService.MessageCat.Native))
 
         ' A multi-sense transponder detect turns its sensor on, a transponder (gone) report turns it off.
         _objStation.Inject(New PkMultiSense With {.Type = MultiSenseType.TransponderDetect, .DeviceAddress = 200, .TrDCCAddress = 3}.Bytes)
-        Assert.True(WaitFor(Function() objMulti.State = OnOff.On))
+        WaitFor(Function() objMulti.State = OnOff.On)
         _objStation.Inject(New PkMultiSense With {.Type = MultiSenseType.Transponder, .DeviceAddress = 200, .TrDCCAddress = 3}.Bytes)
-        Assert.True(WaitFor(Function() objMulti.State = OnOff.Off))
+        WaitFor(Function() objMulti.State = OnOff.Off)
         Thread.Sleep(100)
         Assert.Equal(1, intChanged)
         Assert.Equal(0, intOthers)
@@ -157,7 +102,7 @@ Public Class ObjectsTests
         Assert.False(objSignal.SetAspect("Dark").Result)
         Assert.Equal("Stop", objSignal.State.Name)
         Assert.Equal(intCount, Written.Count)
-        Assert.Contains(Messages(), Function(m) m.StartsWith("Error: [Signal." & objSignal.Name & "] has no state [Dark]"))
+        Assert.Contains(Messages(CtcService.MessageCat.Error), Function(m) m.StartsWith("[Signal." & objSignal.Name & "] has no state [Dark]"))
     End Sub
 
     <Fact>
@@ -173,9 +118,7 @@ Public Class ObjectsTests
 
     <Fact>
     Public Sub Start_BroadcastsTurnoutSignalAndAccessoryStates_SkipsPendingOne()
-        Dim objTrack As New Track(Track.TrackType.TurnoutLeft, 3)
-        objTrack.States.Add(Track.TrackState.Straight, "Straight", Switch(5, SwitchState.Straight))
-        CtcService.Tracks.Add(objTrack)
+        AddTurnout(5)
         AddSignal(30)
         Dim objPending As Signal = AddSignal(50)
         AddAccessory(40)
@@ -186,8 +129,8 @@ Public Class ObjectsTests
         CtcService.Start()
         Assert.Equal({Hex(Switch(5, SwitchState.Straight)), Hex(Switch(30, SwitchState.Thrown)), Hex(Switch(40, SwitchState.Thrown))}, Written.Take(3))
         Assert.DoesNotContain(Hex(Switch(50, SwitchState.Thrown)), Written())
-        Assert.Contains("Error: Could not broadcast the state for [Signal." & objPending.Name & "] because it is in a pending disposition.", Messages())
-        Assert.Contains("Native: Broadcast states completed.", Messages())
+        Assert.Contains("Could not broadcast the state for [Signal." & objPending.Name & "] because it is in a pending disposition.", Messages(CtcService.MessageCat.Error))
+        Assert.Contains("Broadcast states completed.", Messages(CtcService.MessageCat.Native))
     End Sub
 
     <Fact>
@@ -237,15 +180,15 @@ Public Class ObjectsTests
 
         Assert.True(objButton.Press.Result)
         Assert.Equal(OnOff.Off, objButton.State)
-        Assert.Contains("Native: [Button." & objButton.Name & "] state change was canceled by user script.", Messages())
+        Assert.Contains("[Button." & objButton.Name & "] state change was canceled by user script.", Messages(CtcService.MessageCat.Native))
         Assert.True(objSignal.Release.Result)
         Assert.Equal("Stop", objSignal.State.Name)
-        Assert.Contains("Native: Native operation for [Signal." & objSignal.Name & "] was canceled by user script.", Messages())
+        Assert.Contains("Native operation for [Signal." & objSignal.Name & "] was canceled by user script.", Messages(CtcService.MessageCat.Native))
 
         Assert.True(objLabel.Press.Result)
         Assert.True(objLabel.Release.Result)
-        Assert.Contains("Native: Label." & objLabel.Name & " BeforeOperatePress", Messages())
-        Assert.Contains("Native: Label." & objLabel.Name & " BeforeOperateRelease", Messages())
+        Assert.Contains("Label." & objLabel.Name & " BeforeOperatePress", Messages(CtcService.MessageCat.Native))
+        Assert.Contains("Label." & objLabel.Name & " BeforeOperateRelease", Messages(CtcService.MessageCat.Native))
     End Sub
 
     <Fact>

@@ -7,37 +7,11 @@ Imports RRAutoLib.Scripting
 ''' </summary>
 <Collection("COM3")>
 Public Class ScriptTests
-    Implements IDisposable
-
-    Private ReadOnly _objMessages As New List(Of String)
+    Inherits CtcTestBase
 
     Public Sub New()
-        If CtcService.IsStarted Then CtcService.Stop()
-        Dim objaLists As IEnumerable(Of CtcObjectBase)() = {CtcService.Tracks, CtcService.EventScripts, CtcService.StepScripts, CtcService.GlobalScripts}
-        For Each objObject In objaLists.SelectMany(Function(l) l).ToList
-            objObject.DeleteSelf()
-        Next
         CtcService.SimulationMode = True
-        AddHandler CtcService.MessagePosted, AddressOf OnMessage
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If CtcService.IsStarted Then CtcService.Stop()
-        CtcService.SimulationMode = False
-        RemoveHandler CtcService.MessagePosted, AddressOf OnMessage
-    End Sub
-
-    Private Sub OnMessage(enuCat As CtcService.MessageCat, strMessage As String)
-        SyncLock _objMessages
-            _objMessages.Add(strMessage)
-        End SyncLock
-    End Sub
-
-    Private Function Messages() As List(Of String)
-        SyncLock _objMessages
-            Return _objMessages.ToList
-        End SyncLock
-    End Function
 
     Private Shared Function AddEventScript(strScript As String, objOwner As ISupportsScriptEvents, strEventName As String) As EventScript
         Dim objScript As New EventScript With {.Script = strScript}
@@ -48,10 +22,7 @@ Public Class ScriptTests
 
     <Fact>
     Public Sub EventScript_CallingGlobalFunction_CancelsRelease_AndWithoutItReleaseSteps()
-        Dim objTrack As New Track(Track.TrackType.TurnoutLeft, 3)
-        objTrack.States.Add(Track.TrackState.Straight, "Straight", New PkSetSwitch(5, SwitchState.Straight, OnOff.On))
-        objTrack.States.Add(Track.TrackState.Diverging, "Diverging", New PkSetSwitch(5, SwitchState.Thrown, OnOff.On))
-        CtcService.Tracks.Add(objTrack)
+        Dim objTrack As Track = AddTurnout(5)
         CtcService.GlobalScripts.Add(New GlobalScript With {.Script = "Public Function Veto() As Boolean" & vbLf & "Return True" & vbLf & "End Function"})
         Dim objScript = AddEventScript("e.ReqCancel.Value = Veto()", objTrack, "BeforeOperateRelease")
 

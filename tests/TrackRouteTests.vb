@@ -5,56 +5,7 @@ Imports RRAutoLib.CTC
 ''' </summary>
 <Collection("COM3")>
 Public Class TrackRouteTests
-    Implements IDisposable
-
-    Private ReadOnly _objMessages As New List(Of String)
-    Private ReadOnly _objStation As CommandStation = CommandStation.Find("COM3")
-
-    Public Sub New()
-        If CtcService.IsStarted Then CtcService.Stop()
-        CtcService.SimulationMode = False
-        CtcService.LoconetService.ComPort = 3
-        _objStation.Reset()
-        For Each objObject As CtcObjectBase In CtcService.Routes.Cast(Of CtcObjectBase).Concat(CtcService.Tracks).ToList
-            objObject.DeleteSelf()
-        Next
-        AddHandler CtcService.MessagePosted, AddressOf OnMessage
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If CtcService.IsStarted Then CtcService.Stop()
-        RemoveHandler CtcService.MessagePosted, AddressOf OnMessage
-    End Sub
-
-    Private Sub OnMessage(enuCat As CtcService.MessageCat, strMessage As String)
-        SyncLock _objMessages
-            _objMessages.Add(strMessage)
-        End SyncLock
-    End Sub
-
-    ''' <summary>
-    ''' The packets written to the command station after the first intSkip, without their checksums.
-    ''' </summary>
-    Private Function Written(Optional intSkip As Integer = 0) As List(Of String)
-        SyncLock _objStation.Written
-            Return _objStation.Written.Skip(intSkip).Select(Function(b) BitConverter.ToString(b, 0, b.Length - 1)).ToList
-        End SyncLock
-    End Function
-
-    Private Shared Function Hex(objState As PkStatesList.State) As List(Of String)
-        Return objState.Select(Function(p) BitConverter.ToString(p.Bytes, 0, p.Bytes.Length - 1)).ToList
-    End Function
-
-    ''' <summary>
-    ''' A turnout: Straight (one packet, active) and Diverging (two packets: coil on, coil off).
-    ''' </summary>
-    Private Shared Function AddTurnout(srtAddress As UShort) As Track
-        Dim objTrack As New Track(Track.TrackType.TurnoutLeft, 3)
-        objTrack.States.Add(Track.TrackState.Straight, "Straight", New PkSetSwitch(srtAddress, SwitchState.Straight, OnOff.On))
-        objTrack.States.Add(Track.TrackState.Diverging, "Diverging", New PkSetSwitch(srtAddress, SwitchState.Thrown, OnOff.On), New PkSetSwitch(srtAddress, SwitchState.Thrown, OnOff.Off))
-        CtcService.Tracks.Add(objTrack)
-        Return objTrack
-    End Function
+    Inherits CtcTestBase
 
     Private Shared Function AddRoute(ParamArray objaElements() As Route.RouteElement) As Route
         Dim objRoute As New Route
@@ -76,7 +27,7 @@ Public Class TrackRouteTests
         Assert.True(Await objTrack.Release())
         Assert.Equal("Diverging", objTrack.State.Name)
         Assert.Equal(PkStatesList.StateDisposition.Set, objTrack.States.Disposition)
-        Assert.Equal(Hex(objTrack.States("Diverging")), Written(intSent))
+        Assert.Equal(objTrack.States("Diverging").Select(AddressOf Hex), Written(intSent))
 
         ' After the last state comes the first.
         Assert.True(Await objTrack.Release())
@@ -90,13 +41,13 @@ Public Class TrackRouteTests
         Dim intSent As Integer = Written.Count
 
         Assert.True(Await objTrack.SetState("Diverging"))
-        Assert.Equal(Hex(objTrack.States("Diverging")), Written(intSent))
+        Assert.Equal(objTrack.States("Diverging").Select(AddressOf Hex), Written(intSent))
 
         intSent = Written.Count
         Assert.False(Await objTrack.SetState("Reverse"))
         Assert.Empty(Written(intSent))
         Assert.Equal("Diverging", objTrack.State.Name)
-        Assert.Contains($"[{objTrack}] has no state [Reverse]. Action aborted.", _objMessages)
+        Assert.Contains($"[{objTrack}] has no state [Reverse]. Action aborted.", Messages())
     End Function
 
     <Fact>
@@ -118,13 +69,13 @@ Public Class TrackRouteTests
             Assert.Equal("Diverging", objTrack.State.Name)
             Assert.Equal(PkStatesList.StateDisposition.Locked, objTrack.States.Disposition)
         Next
-        Assert.Equal(Hex(objFirst.States("Diverging")).Concat(Hex(objSecond.States("Diverging"))).OrderBy(Function(s) s), Written(intSent).OrderBy(Function(s) s))
+        Assert.Equal(objFirst.States("Diverging").Concat(objSecond.States("Diverging")).Select(AddressOf Hex).OrderBy(Function(s) s), Written(intSent).OrderBy(Function(s) s))
 
         ' A route sharing a locked turnout or a plain track of the locked route, or a direct set of a locked turnout
         Assert.False(Await objByTurnout.Lock())
-        Assert.Contains($"[{objByTurnout}] contains turnouts that could not be set. Action aborted.", _objMessages)
+        Assert.Contains($"[{objByTurnout}] contains turnouts that could not be set. Action aborted.", Messages())
         Assert.False(Await objByTrack.Set())
-        Assert.Contains($"[{objByTrack}] contains tracks in conflict with other routes. Action aborted.", _objMessages)
+        Assert.Contains($"[{objByTrack}] contains tracks in conflict with other routes. Action aborted.", Messages())
         Assert.False(Await objSecond.SetState("Straight"))
         Assert.Equal("Diverging", objSecond.State.Name)
 
@@ -132,7 +83,7 @@ Public Class TrackRouteTests
         Assert.Equal(Route.RouteState.Unlocked, objRoute.State)
         Assert.Equal(PkStatesList.StateDisposition.Set, objSecond.States.Disposition)
         Assert.False(Await objRoute.Unlock())
-        Assert.Contains($"[{objRoute}] is already unlocked. Action aborted.", _objMessages)
+        Assert.Contains($"[{objRoute}] is already unlocked. Action aborted.", Messages())
 
         ' Once unlocked, the other route sets the shared turnout and leaves it Set.
         Assert.True(Await objByTurnout.Set())
@@ -154,7 +105,7 @@ Public Class TrackRouteTests
                                objResults.SetResult({Await tskFirst, Await tskSecond})
                            End Sub)
         Assert.Equal({True, False}, Await objResults.Task)
-        Assert.Contains($"[{objRoute}] is in a pending state. Action aborted.", _objMessages)
+        Assert.Contains($"[{objRoute}] is in a pending state. Action aborted.", Messages())
         Assert.Equal(Route.RouteState.Locked, objRoute.State)
     End Function
 
