@@ -72,6 +72,27 @@ Public Class CcwTests
     End Sub
 
     <Fact>
+    Public Sub SetDcc4DigitAddressWritesInTheModeGiven()
+        Dim objService As New Ccw.LoconetService With {.ComPort = 3}
+        Assert.Null(objService.Start())
+        Try
+            Dim objProgrammer As New Ccw.PkDccProgram
+            objProgrammer.SetDcc4DigitAddress(objService, DccProgMode.PagedByte, 1234)
+            WaitFor(Function() Written.Count = 3)
+            objProgrammer.SetDcc4DigitAddress(objService, DccProgMode.DirectByte, 1234)
+            WaitFor(Function() Written.Count = 6)
+        Finally
+            objService.Stop()
+        End Try
+        Dim lstTasks As List(Of String) = _objStation.Written.Select(Function(bytaPk)
+                                                                         Dim objTask As New PkDccProgram
+                                                                         bytaPk.CopyTo(objTask.Bytes, 0)
+                                                                         Return objTask.ProgMode.ToString & " CV" & objTask.CvNumber
+                                                                     End Function).ToList
+        Assert.Equal({"PagedByte CV17", "PagedByte CV18", "PagedByte CV29", "DirectByte CV17", "DirectByte CV18", "DirectByte CV29"}, lstTasks)
+    End Sub
+
+    <Fact>
     Public Sub ServiceWrapperReturnsTheErrorTextOfAFailedStart()
         Dim objService As New Ccw.LoconetService With {.ComPort = 9}
         Assert.Contains("COM9", objService.Start())

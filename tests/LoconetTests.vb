@@ -232,4 +232,33 @@ Public Class LoconetTests
         Assert.Null(Await PkLocoIO.GetProgramEntry(objService, &H52, 1, 0))
     End Function
 
+    <Fact>
+    Public Async Function GetInputsReturnsTheBoardsInputStates() As Task
+        Dim objService As LoconetService = StartService()
+        _objStation.Inputs = &H8001
+        Dim objReply As PkLocoIO = Await PkLocoIO.GetInputs(objService, &H51)
+        Assert.Equal({&H51, 4, 1, &H80}, {CInt(objReply.SourceID), CInt(objReply.Command), CInt(objReply(5)), CInt(objReply(6))})
+        _objStation.Inputs = &H12
+        objReply = Await PkLocoIO.GetInputs(objService, &H51)
+        Assert.Equal({&H12, 0}, {CInt(objReply(5)), CInt(objReply(6))})
+    End Function
+
+    <Fact>
+    Public Async Function SpecialOemMessageKeepsTheLengthItCameWith() As Task
+        Dim objService As LoconetService = StartService()
+        Dim fncWithChecksum = Function(bytaPk As IEnumerable(Of Byte)) bytaPk.Concat({CByte(bytaPk.Aggregate(&HFF, Function(intXor, bytByte) intXor Xor bytByte))}).ToArray
+        Dim bytaShort() As Byte = fncWithChecksum({&HED, &HF, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12})
+        _objStation.Inject(bytaShort)
+        _objStation.Inject(fncWithChecksum(New Byte() {&HED, &H1F}.Concat(New Byte(27) {})))
+        WaitFor(Function() _lstReceived.Count = 2)
+        Dim objShort As PkSpecialOem = Assert.IsType(Of PkSpecialOem)(_lstReceived(0))
+        Assert.Equal(bytaShort, objShort.Bytes)
+        Assert.Equal(31, Assert.IsType(Of PkSpecialOem)(_lstReceived(1)).Bytes.Length)
+        ' Its clone, sent on, is 15 bytes and completes on its echo.
+        Dim objClone As PkSpecialOem = Assert.IsType(Of PkSpecialOem)(objShort.Clone)
+        Assert.True(Await objService.TxPacket(objClone))
+        Assert.True(objClone.IsEchoe)
+        Assert.Equal({BitConverter.ToString(bytaShort, 0, 14)}, Written)
+    End Function
+
 End Class

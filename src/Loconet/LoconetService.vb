@@ -560,7 +560,7 @@ Namespace Loconet
                             Case 11
                                 objPacket = New PkImmediate
                             Case 15, 31
-                                objPacket = New PkSpecialOem
+                                objPacket = New PkSpecialOem(_objRxBytes(1))
                         End Select
                 End Select
             End If

@@ -1170,12 +1170,15 @@ End Class
 <Serializable()> Public Class PkSpecialOem : Inherits Packet
 
     Public Sub New()
+        Me.New(31)
+    End Sub
+
+    ''' <summary>A message of bytLength bytes in all: 15 or 31.</summary>
+    Public Sub New(ByVal bytLength As Byte)
         Call MyBase.New()
-        ' Sized to the longer form (31 bytes) so that either form received fits; a 15-byte one
-        ' leaves the rest zero, which the checksum does not see.
-        Me._bytaBytes = New Byte(30) {}
+        Me._bytaBytes = New Byte(bytLength - 1) {}
         Me._bytaBytes(0) = &HEDS
-        Me._bytaBytes(1) = &H1FS
+        Me._bytaBytes(1) = bytLength
     End Sub
 
     Protected Sub New(ByVal info As SerializationInfo, ByVal context As StreamingContext)
@@ -1199,6 +1202,14 @@ End Class
             Return BytesToString()
         End Get
     End Property
+
+    Public Overrides Function Clone() As Object
+        ' The base Clone needs a parameterless constructor; this one keeps the length.
+        Dim objTmpPacket As New PkSpecialOem(CByte(Me._bytaBytes.Length))
+        Me._bytaBytes.CopyTo(objTmpPacket._bytaBytes, 0)
+        objTmpPacket.Tag = Me.Tag
+        Return objTmpPacket
+    End Function
 
 End Class
 
@@ -1463,9 +1474,11 @@ Partial Public Class PkDccProgram
 
     ''' <summary>
     ''' A programmer task for CV srtCvNumber (1-1024). With a locomotive address it programs that
-    ''' locomotive on the main (operations mode), without one on the programming track (direct mode).
+    ''' locomotive on the main (operations mode), without one on the programming track (direct mode),
+    ''' unless enuProgMode is given.
     ''' </summary>
-    Public Sub New(ByVal blnProgWrite As Boolean, ByVal objAddress As PkSetLocoAdr, ByVal srtCvNumber As UShort, ByVal bytCvValue As Byte)
+    Public Sub New(ByVal blnProgWrite As Boolean, ByVal objAddress As PkSetLocoAdr, ByVal srtCvNumber As UShort, ByVal bytCvValue As Byte,
+                   Optional ByVal enuProgMode As DccProgMode? = Nothing)
         Me.New()
         Me.ProgWrite = blnProgWrite
         If objAddress Is Nothing Then
@@ -1474,6 +1487,7 @@ Partial Public Class PkDccProgram
             Me.ProgMode = DccProgMode.OpsByteNoFeedback
             Me.OpAddress = objAddress.Address
         End If
+        If enuProgMode.HasValue Then Me.ProgMode = enuProgMode.Value
         Me.CvNumber = srtCvNumber
         Me.CvValue = bytCvValue
     End Sub

@@ -18,15 +18,16 @@ Namespace Loconet
         ''' </summary>
         Public Shared Async Function ProgramAddress(ByVal in_objLocoNet As LoconetService,
                                                     ByVal in_objAddress As PkSetLocoAdr,
-                                                    ByVal in_usAddress As UShort) As Task
+                                                    ByVal in_usAddress As UShort,
+                                                    Optional ByVal in_enuProgMode As DccProgMode? = Nothing) As Task
             ' The high byte plus &HC0 must fit a byte. An address above 16383 throws
             ' OverflowException here, before anything is sent.
             Await in_objLocoNet.TxPacket(New PkDccProgram(True, in_objAddress, 17,
-                                                  CByte(((in_usAddress >> 8) + &HC0))))
+                                                  CByte(((in_usAddress >> 8) + &HC0)), in_enuProgMode))
             Await in_objLocoNet.TxPacket(New PkDccProgram(True, in_objAddress, 18,
-                                                  CByte((in_usAddress And &HFF))))
+                                                  CByte((in_usAddress And &HFF)), in_enuProgMode))
             Await in_objLocoNet.TxPacket(New PkDccProgram(True, in_objAddress, 29,
-                                                  CByte(38)))
+                                                  CByte(38), in_enuProgMode))
         End Function
 
 #End Region

@@ -165,7 +165,7 @@ Public NotInheritable Class PkDccProgram
     ''' read nor changed. The work goes through the LoconetService passed in.
     ''' </summary>
     Public Sub SetDcc4DigitAddress(objLoconetService As LoconetService, enuProgMode As DccProgMode, srtAddress As Short)
-        Call RRAutoLib.Loconet.PkDccProgram.ProgramAddress(objLoconetService._objLoconetService, Nothing, srtAddress)
+        Call RRAutoLib.Loconet.PkDccProgram.ProgramAddress(objLoconetService._objLoconetService, Nothing, srtAddress, enuProgMode)
     End Sub
 
 End Class
