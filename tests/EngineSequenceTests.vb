@@ -30,6 +30,29 @@ Public Class EngineSequenceTests
     End Function
 
     <Fact>
+    Public Async Function Engine_BindTakesItsSlot_SecondEngineOfTheAddressIsRefused() As Task
+        Dim objEngine As Engine = StartWithEngine()
+        Dim objSecond As New Engine With {.Address = 3}
+        Assert.True(Await objEngine.BindSlot(False))
+        Dim objRead As New PkReqSlotData(1)
+        Await CtcService.LoconetService.TxPacket(objRead)
+        Assert.Equal(SlotActivity.InUse, DirectCast(objRead.RxPacket, PkLocoSlot).Activity)
+        Assert.False(Await objSecond.BindSlot(False))
+        Assert.False(objSecond.IsBound)
+    End Function
+
+    <Fact>
+    Public Sub Engine_BindWithCancelledTokenOrInvalidAddressEnds()
+        Dim objInvalid As New Engine With {.Address = 16384}
+        CtcService.Engines.Add(objInvalid)
+        Dim objEngine As Engine = StartWithEngine()
+        Dim tskCancelled As Task(Of Boolean) = objEngine.BindSlot(False, New CancellationToken(True))
+        Dim tskInvalid As Task(Of Boolean) = objInvalid.BindSlot(False)
+        WaitFor(Function() tskCancelled.IsCompleted AndAlso tskInvalid.IsCompleted)
+        Assert.False(objEngine.IsBound OrElse objInvalid.IsBound)
+    End Sub
+
+    <Fact>
     Public Async Function Engine_SlotInUseRefusedMoveAndNoAnswer_GiveMatchingResults() As Task
         Dim objEngine As Engine = StartWithEngine()
         ' Another throttle holds the slot: only a forced bind takes it.
@@ -44,7 +67,13 @@ Public Class EngineSequenceTests
         _objStation.RefuseMoves = True
         Assert.Equal(Engine.UnbindSlotResult.ForcedRejected, Await objEngine.UnbindSlot(True))
         Assert.False(objEngine.IsBound)
+        ' The unbind left the slot idle: binding must take it with a null move, which is refused.
+        Assert.False(Await objEngine.BindSlot(True))
+        Assert.False(objEngine.IsBound)
+
+        _objStation.RefuseMoves = False
         Assert.True(Await objEngine.BindSlot(True))
+        _objStation.RefuseMoves = True
         Assert.Equal(Engine.UnbindSlotResult.Failed, Await objEngine.UnbindSlot(False))
 
         _objStation.RefuseMoves = False

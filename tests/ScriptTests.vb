@@ -41,6 +41,37 @@ Public Class ScriptTests
     End Sub
 
     <Fact>
+    Public Sub EventScripts_AScriptThatEndsLeavesTheNextOnesAwait_SoItsCancelHolds()
+        Dim objTrack As Track = AddTurnout(5)
+        AddEventScript("e.EndAwait()" & vbLf & "Await Task.Delay(100)", objTrack, "BeforeOperateRelease")
+        AddEventScript("Await Task.Delay(400)" & vbLf & "e.ReqCancel.Value = True", objTrack, "BeforeOperateRelease")
+        CtcService.Start()
+        Assert.True(objTrack.Release().Wait(5000))
+        Assert.Equal("Straight", objTrack.State.Name)
+    End Sub
+
+    <Fact>
+    Public Sub EventScript_BindSlotBindsOnlyAnEngineThatAutoBinds()
+        Dim objTrack As Track = AddTurnout(5)
+        Dim objAuto As New Engine With {.Address = 3, .AutoBindInOpr = True}, objManual As New Engine With {.Address = 4}
+        CtcService.Engines.Add(objAuto)
+        CtcService.Engines.Add(objManual)
+        AddEventScript("For Each objEngine In CtcService.Engines" & vbLf & "Await objEngine.BindSlot()" & vbLf & "Next", objTrack, "BeforeOperatePress")
+        CtcService.Start()
+        Assert.True(objTrack.Press().Wait(5000))
+        Assert.Equal({True, False}, {objAuto.IsBound, objManual.IsBound})
+    End Sub
+
+    <Fact>
+    Public Sub DeletingStepScript_RemovesEventScriptBindingsToIt()
+        Dim objStep As New StepScript
+        CtcService.StepScripts.Add(objStep)
+        Dim objScript = AddEventScript("", objStep, "BeforeStart")
+        objStep.DeleteSelf()
+        Assert.Empty(objScript.EventBindings)
+    End Sub
+
+    <Fact>
     Public Sub SyntaxError_IsReportedWithItsScriptAndLine_AndNothingIsBound()
         Dim objTrack As New Track(Track.TrackType.TurnoutLeft, 3)
         CtcService.Tracks.Add(objTrack)

@@ -51,6 +51,40 @@ Public Class TrackRouteTests
     End Function
 
     <Fact>
+    Public Sub CancelledToken_TurnoutAndRouteReturnFalse_StaySetAndThenSetNormally()
+        Dim objTrack As Track = AddTurnout(5)
+        Dim objRoute As Route = AddRoute(New Route.RouteElement(objTrack, Track.TrackState.Diverging))
+        CtcService.Start()
+
+        ' Cancelled while its packet waits behind an unanswered request.
+        _objStation.Answers = False
+        Dim tskHold As Task(Of Boolean) = CtcService.LoconetService.TxPacket(New PkSetLocoAdr(3))
+        Dim tskSet As Task(Of Boolean)
+        Using objCts As New CancellationTokenSource
+            tskSet = objTrack.SetState("Diverging", objCts.Token)
+            WaitFor(Function() objTrack.States.Disposition = PkStatesList.StateDisposition.Pending)
+            objCts.Cancel()
+        End Using
+        Dim objCancelled As New CancellationToken(True)
+        Dim tskaCalls() As Task(Of Boolean) = {tskSet, tskHold, objTrack.SetState("Diverging", objCancelled), objRoute.Lock(objCancelled)}
+        Assert.True(Task.WaitAll(tskaCalls, 3000))
+        Assert.Equal({False, False, False}, {tskSet.Result, tskaCalls(2).Result, tskaCalls(3).Result})
+        Assert.Equal({"Straight", "Set", "Unlocked"}, {objTrack.State.Name, objTrack.States.Disposition.ToString, objRoute.State.ToString})
+        _objStation.Answers = True
+        Assert.True(objTrack.SetState("Diverging").Result)
+        Assert.True(objRoute.Lock().Result)
+    End Sub
+
+    <Fact>
+    Public Sub SetState_OnPlainTrackGivesNothing()
+        Dim objPlain As New Track(Track.TrackType.TrackStraight, 3)
+        CtcService.Tracks.Add(objPlain)
+        CtcService.Start()
+        Assert.Null(objPlain.SetState("Straight"))
+        Assert.Null(objPlain.SetState(Track.TrackState.Straight))
+    End Sub
+
+    <Fact>
     Public Async Function Route_LocksItsTurnouts_RefusesConflictsAndUnlockOfUnlocked() As Task
         Dim objFirst As Track = AddTurnout(5), objSecond As Track = AddTurnout(6)
         Dim objPlain As New Track(Track.TrackType.TrackStraight, 3)

@@ -135,7 +135,14 @@ Namespace CTC
                 CtcIsStoppedException.Check()
                 'Marshal call to CTC thread
                 Dim sctTcs As New Threading.Tasks.TaskCompletionSource(Of Boolean)()
-                CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await BindSlotOnCtc(blnForce, sctCancelToken)))
+                ' A cancelled or failing bind ends the caller's task with its exception.
+                CtcService.Execute(Async Sub()
+                                       Try
+                                           sctTcs.TrySetResult(Await BindSlotOnCtc(blnForce, sctCancelToken))
+                                       Catch ex As Exception
+                                           sctTcs.TrySetException(ex)
+                                       End Try
+                                   End Sub)
                 Return sctTcs.Task
             End If
 
@@ -155,6 +162,12 @@ Namespace CTC
                 Dim objSlotData As PkLocoSlot = TryCast(objPacket.RxPacket, PkLocoSlot)
                 If objSlotData Is Nothing Then Return False
                 If objSlotData.Activity = SlotActivity.InUse And Not blnForce Then Return False
+                ' The slot is taken with a null move, which the command station marks in use; a refused or
+                ' unanswered move leaves the engine unbound.
+                If objSlotData.Activity <> SlotActivity.InUse Then
+                    Dim objNullMove As New PkSlotMove(objSlotData.Slot, objSlotData.Slot)
+                    If Not Await CtcService.LoconetService.TxPacket(objNullMove, sctCancelToken) OrElse Not TypeOf objNullMove.RxPacket Is PkLocoSlot Then Return False
+                End If
                 _bytSlot = objSlotData.Slot
             End If
 

@@ -17,7 +17,7 @@ Namespace CTC
         ''' and auto-binding in operation is enabled.
         ''' </summary>
         <ScriptMethod()> _
-        Private Async Function BindSlot() As Task
+        Public Async Function BindSlot() As Task
 
             ' Does nothing when the slot is already bound or auto-binding in operation is off.
             If Not IsBound And _blnAutoBindInOpr Then Await BindSlot(True)

@@ -116,10 +116,15 @@ Namespace CTC
 #Region " Set State "
 
         ''' <summary>
-        ''' Checks that the state belongs to this list and that the object is neither pending nor locked.
+        ''' Checks that the request is not cancelled, that the state belongs to this list and that the object is neither
+        ''' pending nor locked.
         ''' </summary>
         ''' <param name="strGivenKey">The name or value the state was asked for by, for the message.</param>
         Friend Function SetStateValidate(objState As State, strGivenKey As String, sctCancelToken As Threading.CancellationToken) As Task(Of Boolean)
+            If sctCancelToken.IsCancellationRequested Then
+                CtcService.PostMessage(CtcService.MessageCat.Native, $"[{_objParent}] action was canceled. Action aborted.")
+                Return Task.FromResult(False)
+            End If
             If objState Is Nothing OrElse Not _objStatesList.Contains(objState) Then
                 CtcService.PostMessage(CtcService.MessageCat.Error, $"[{_objParent}] has no state [{strGivenKey}]. Action aborted.")
                 Return Task.FromResult(False)
@@ -140,7 +145,8 @@ Namespace CTC
         ''' </summary>
         ''' <param name="blnByRoute">True when a route sets the state: the route keeps the disposition itself.
         ''' Otherwise the disposition is Pending while the packets are sent.</param>
-        ''' <returns>False if a packet was not confirmed by its echo; the active state is then unchanged.</returns>
+        ''' <returns>False if a packet was not confirmed by its echo or its send was cancelled; the active state is then
+        ''' unchanged.</returns>
         Friend Async Function SetStatePerform(objState As State, blnByRoute As Boolean, sctCancelToken As Threading.CancellationToken) As Task(Of Boolean)
             If Not blnByRoute Then
                 Await SetDispositionAndInvoke(StateDisposition.Pending, sctCancelToken)
@@ -149,7 +155,14 @@ Namespace CTC
             If Not CtcService.SimulationMode Then
                 ' A clone goes out, so the stored packet is never the one in the transmit queue.
                 For Each objPacket As Loconet.Packet In objState
-                    If Not Await CtcService.LoconetService.TxPacket(DirectCast(objPacket.Clone, Loconet.Packet), sctCancelToken) Then
+                    Dim blnSent As Boolean
+                    Try
+                        blnSent = Await CtcService.LoconetService.TxPacket(DirectCast(objPacket.Clone, Loconet.Packet), sctCancelToken)
+                    Catch ex As OperationCanceledException
+                        ' A cancelled send counts as a send that failed.
+                        blnSent = False
+                    End Try
+                    If Not blnSent Then
                         CtcService.PostMessage(CtcService.MessageCat.Error, $"[{_objParent}] could not send state [{objState.Name}].")
                         If Not blnByRoute Then Await SetDispositionAndInvoke(StateDisposition.Set, sctCancelToken)
                         _objParent.NotifyObjectChanged(Me)

@@ -60,6 +60,7 @@ Namespace CTC
 
     Public Overrides Sub DeleteSelf()
       MyBase.DeleteSelf()
+      CtcService.EventScripts.RemoveEventsAssoc(Me)
       CtcService.StepScripts.Remove(Me)
     End Sub
 

@@ -448,6 +448,8 @@ Namespace CTC
         ''' This version of the overloaded method is used to set states for tracks which have multiple active ready states defined.
         ''' </remarks>
         Public Function SetState(bytStateValue As Byte, Optional sctCancelToken As Threading.CancellationToken = Nothing) As Threading.Tasks.Task(Of Boolean)
+            ' Plain track has no states: the result is Nothing.
+            If Not IsTurnout Then Return Nothing
             ' The key passed on is the enum name of the value, for example 2 becomes "Diverging".
             ' A value above 6 has no name, so 7 becomes "7".
             Return SetState(_objStates(bytStateValue), CType(bytStateValue, TrackState).ToString, sctCancelToken)
@@ -464,6 +466,8 @@ Namespace CTC
         ''' recommended to utilize strings in this way for self-documented code.
         ''' </remarks>
         Public Function SetState(strStateName As String, Optional sctCancelToken As Threading.CancellationToken = Nothing) As Threading.Tasks.Task(Of Boolean)
+            ' Plain track has no states: the result is Nothing.
+            If Not IsTurnout Then Return Nothing
             Return SetState(_objStates(strStateName), strStateName, sctCancelToken)
         End Function
 

@@ -47,8 +47,10 @@ Namespace Scripting
             Dim objBindings As List(Of ScriptEventBinding) = Nothing
             If Not _objEvents.TryGetValue(objArgs.EventName, objBindings) Then Return
             For Each objBinding As ScriptEventBinding In objBindings.ToArray
-                Dim tskAwait As Task = objArgs.BeginAwait()
-                Dim tskHandler As Task = InvokeHandler(objBinding, objArgs)
+                ' Each handler gets arguments with an await of its own, so its end releases no other handler's await.
+                Dim objHandlerArgs As New ScriptEventArgs(objArgs)
+                Dim tskAwait As Task = objHandlerArgs.BeginAwait()
+                Dim tskHandler As Task = InvokeHandler(objBinding, objHandlerArgs)
                 Await tskAwait
             Next
         End Function
@@ -97,6 +99,14 @@ Namespace Scripting
             _strEventName = strEventName
             _objData = objData
             _sctCancelToken = sctCancelToken
+        End Sub
+
+        ''' <summary>
+        ''' The arguments for one handler: the same event and ReqCancel, with an await of its own.
+        ''' </summary>
+        Friend Sub New(objArgs As ScriptEventArgs)
+            Me.New(objArgs._objSender, objArgs._strEventName, objArgs._objData, objArgs._sctCancelToken)
+            _objReqCancel = objArgs._objReqCancel
         End Sub
 
         Public ReadOnly Property Sender As Object
