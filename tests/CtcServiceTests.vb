@@ -74,6 +74,27 @@ Public Class CtcServiceTests
     End Sub
 
     <Fact>
+    Public Sub CallFromOtherThread_EndsWithTheErrorWhenItsWorkThrows()
+        CtcService.SimulationMode = True
+        Dim objTrack As Track = AddTurnout(5)
+        Dim objButton As New Button With {.Behavior = Button.ButtonBehavior.PushState}
+        CtcService.Buttons.Add(objButton)
+        Dim objRoute As New Route
+        objRoute.RouteElements.Add(New Route.RouteElement(objTrack, Track.TrackState.Diverging))
+        CtcService.Routes.Add(objRoute)
+        CtcService.Start()
+
+        ' The host's change handler throws: each call ends with its error instead of never ending.
+        For Each objObject As CtcObjectBase In {objTrack, objButton, objRoute}
+            AddHandler objObject.ObjectChanged, Sub(s, o) Throw New InvalidOperationException("host handler failed")
+        Next
+        For Each delCall As Func(Of Task) In {Function() objButton.Press(), Function() objRoute.Set(), Function() objTrack.SetState("Diverging")}
+            Dim objError = Assert.Throws(Of AggregateException)(Function() delCall().Wait(5000))
+            Assert.Equal("host handler failed", objError.InnerException.Message)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Guards_StoppedRefusesOperationsStartedRefusesDefinitionChanges()
         Dim objTrack As Track = AddTurnout(5)
         Assert.Throws(Of CtcIsStoppedException)(Sub() objTrack.Press())

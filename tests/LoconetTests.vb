@@ -206,6 +206,15 @@ Public Class LoconetTests
         Assert.False(objService.IsStarted)
         Assert.False(Await objService.TxPacket(New PkSetPowerOn))
         Assert.Empty(Written)
+
+        ' Stopped while a request waits for its reply and a packet waits behind it: both end as not sent.
+        objService = StartService()
+        _objStation.Answers = False
+        Dim tskaSends() As Task(Of Boolean) = {objService.TxPacket(New PkSetLocoAdr(3)), objService.TxPacket(New PkSetPowerOn)}
+        WaitFor(Function() Written.Count = 1)
+        objService.Stop()
+        Assert.True(Task.WaitAll(tskaSends, 3000))
+        Assert.Equal({False, False}, tskaSends.Select(Function(t) t.Result))
     End Function
 
     <Fact>

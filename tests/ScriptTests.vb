@@ -118,6 +118,34 @@ Public Class ScriptTests
     End Sub
 
     <Fact>
+    Public Sub StepScript_LoopOfStepsThatNeverAwait_RunsUntilStopped()
+        Dim objScript As New StepScript With {.Loop = True, .Script = "Dim intPasses As Integer" & vbLf &
+            "o.Step(""A"", Sub() intPasses += 1)" & vbLf &
+            "o.Step(""B"", Sub() If intPasses = 100000 Then CtcService.PostMessage(CtcService.MessageCat.Native, ""looped""))"}
+        CtcService.StepScripts.Add(objScript)
+        CtcService.Start()
+        Dim tskRun As Task = objScript.StartAt(0)
+        WaitFor(Function() Messages().Contains("looped"))
+        objScript.Stop()
+        Assert.True(tskRun.Wait(5000))
+        Assert.False(objScript.Running)
+    End Sub
+
+    <Fact>
+    Public Sub Route_RequestMadeWhileItsScriptsRun_IsRefused()
+        Dim objRoute As New Route
+        objRoute.RouteElements.Add(New Route.RouteElement(AddTurnout(5), Track.TrackState.Diverging))
+        CtcService.Routes.Add(objRoute)
+        AddEventScript("Await Task.Delay(300)", objRoute, "BeforeLock")
+        CtcService.Start()
+        Dim tskaLocks() As Task(Of Boolean) = {objRoute.Lock(), objRoute.Lock()}
+        Assert.True(Task.WaitAll(tskaLocks, 5000))
+        Assert.Equal({True, False}, tskaLocks.Select(Function(t) t.Result))
+        Assert.Contains($"[{objRoute}] is in a pending state. Action aborted.", Messages())
+        Assert.Equal(Route.RouteState.Locked, objRoute.State)
+    End Sub
+
+    <Fact>
     Public Sub EventScript_IsSavedAndLoadedWithItsBindings()
         Dim objTrack As New Track(Track.TrackType.TurnoutLeft, 3)
         CtcService.Tracks.Add(objTrack)

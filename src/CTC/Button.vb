@@ -278,7 +278,11 @@ Public NotInheritable Class Button
             Dim nativeTaskSource As New TaskCompletionSource(Of Boolean)
             CtcService.Execute(
                 Async Sub()
-                    nativeTaskSource.TrySetResult(Await Me.OperatePressOnCtc(sctCancelToken))
+                    Try
+                        nativeTaskSource.TrySetResult(Await Me.OperatePressOnCtc(sctCancelToken))
+                    Catch ex As Exception
+                        nativeTaskSource.TrySetException(ex)
+                    End Try
                 End Sub)
             Return nativeTaskSource.Task
 
@@ -299,7 +303,11 @@ Public NotInheritable Class Button
             Dim nativeTaskSource As New TaskCompletionSource(Of Boolean)
             CtcService.Execute(
                 Async Sub()
-                    nativeTaskSource.TrySetResult(Await Me.OperateReleaseOnCtc(sctCancelToken))
+                    Try
+                        nativeTaskSource.TrySetResult(Await Me.OperateReleaseOnCtc(sctCancelToken))
+                    Catch ex As Exception
+                        nativeTaskSource.TrySetException(ex)
+                    End Try
                 End Sub)
             Return nativeTaskSource.Task
 
@@ -343,8 +351,12 @@ Public NotInheritable Class Button
             Dim nativeTaskSource As New TaskCompletionSource(Of Boolean)
             CtcService.Execute(
                 Async Sub()
-                    Await Me.SetStateOnCtc(enuState, sctCancelToken)
-                    nativeTaskSource.TrySetResult(True)
+                    Try
+                        Await Me.SetStateOnCtc(enuState, sctCancelToken)
+                        nativeTaskSource.TrySetResult(True)
+                    Catch ex As Exception
+                        nativeTaskSource.TrySetException(ex)
+                    End Try
                 End Sub)
             Return nativeTaskSource.Task
 

@@ -19,18 +19,21 @@ Partial Public NotInheritable Class CtcService
 
         Friend Function BeginInvoke(ByVal method As System.Delegate, _
                ByVal args() As Object) As IAsyncResult Implements System.ComponentModel.ISynchronizeInvoke.BeginInvoke
-            ' Wraps the delegate and arguments in a CmdInvokeDelegate for SubmitCmd, so the call
-            ' runs later, not on the caller's stack.
-            SubmitCmd(New CmdInvokeDelegate(method, args))
+            ' The call runs later on the CTC thread, not on the caller's stack; the returned task
+            ' ends with its result.
+            Dim tskCall As New Task(Of Object)(Function() method.DynamicInvoke(args))
+            SubmitCmd(New CmdInvokeDelegate(New Action(AddressOf tskCall.RunSynchronously), Nothing))
+            Return tskCall
         End Function
 
         Friend Function EndInvoke(ByVal result As System.IAsyncResult) As Object Implements System.ComponentModel.ISynchronizeInvoke.EndInvoke
-            Return Nothing
+            Return DirectCast(result, Task(Of Object)).GetAwaiter.GetResult
         End Function
 
         Friend Function Invoke(ByVal method As System.Delegate, _
                ByVal args() As Object) As Object Implements System.ComponentModel.ISynchronizeInvoke.Invoke
-            Return Nothing
+            If Not InvokeRequired Then Return method.DynamicInvoke(args)
+            Return EndInvoke(BeginInvoke(method, args))
         End Function
 
     End Class

@@ -50,8 +50,8 @@ Namespace CTC
                 ' rather than a plain False.
                 If Not res Then Return UnbindSlot(If(blnHaveSleptThisUnbind, UnbindSlotResult.FalseCleanupForced, UnbindSlotResult.False))
 
-                ' Set the slot status as in use (Common).
-                res = Await CtcService.LoconetService.TxPacket(New PkStatus(_bytSlot, SlotActivity.InUse, ConsistType.Normal, SpeedSteps.SpeedSteps128))
+                ' Set the slot status as idle, so the command station frees the slot.
+                res = Await CtcService.LoconetService.TxPacket(New PkStatus(_bytSlot, SlotActivity.Idle, ConsistType.Normal, SpeedSteps.SpeedSteps128))
                 If Not res Then Return UnbindSlot(If(blnHaveSleptThisUnbind, UnbindSlotResult.FalseCleanupForced, UnbindSlotResult.False))
 
                 Dim pkMoveSlots As New PkSlotMove(_bytSlot, 0)

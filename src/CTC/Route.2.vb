@@ -41,7 +41,13 @@ Namespace CTC
 
             ' The work runs on the CTC dispatcher. The returned task completes with the result of
             ' OperatePressOnCtc, so callers on any thread can await it.
-            CtcService.Dispatcher.InvokeAsync(Async Sub() tcs.TrySetResult(Await Me.OperatePressOnCtc(objLocker)))
+            CtcService.Dispatcher.InvokeAsync(Async Sub()
+                                                  Try
+                                                      tcs.TrySetResult(Await Me.OperatePressOnCtc(objLocker))
+                                                  Catch ex As Exception
+                                                      tcs.TrySetException(ex)
+                                                  End Try
+                                              End Sub)
 
             Return tcs.Task
         End Function
@@ -92,7 +98,13 @@ Namespace CTC
 
             tcs = New TaskCompletionSource(Of Boolean)
 
-            CtcService.Dispatcher.InvokeAsync(Async Sub() tcs.TrySetResult(Await Me.OperateReleaseOnCtc(objLocker)))
+            CtcService.Dispatcher.InvokeAsync(Async Sub()
+                                                  Try
+                                                      tcs.TrySetResult(Await Me.OperateReleaseOnCtc(objLocker))
+                                                  Catch ex As Exception
+                                                      tcs.TrySetException(ex)
+                                                  End Try
+                                              End Sub)
 
             Return tcs.Task
         End Function
@@ -137,7 +149,13 @@ Namespace CTC
 
             tcs = New TaskCompletionSource(Of Boolean)
 
-            CtcService.Dispatcher.InvokeAsync(Async Sub() tcs.TrySetResult(Await Me.SetStateOnCtc(objState, strBtn, objLocker)))
+            CtcService.Dispatcher.InvokeAsync(Async Sub()
+                                                  Try
+                                                      tcs.TrySetResult(Await Me.SetStateOnCtc(objState, strBtn, objLocker))
+                                                  Catch ex As Exception
+                                                      tcs.TrySetException(ex)
+                                                  End Try
+                                              End Sub)
 
             Return tcs.Task
         End Function
@@ -183,6 +201,12 @@ Namespace CTC
                 End If
             End If
 
+            ' Set and Lock hold the route Pending while they are validated and their scripts run, so
+            ' a request made meanwhile is refused above; the state is given back before anything
+            ' changes.
+            Dim enuPrior As RouteState = Me._enuState
+            If enuAction <> RouteAction.Unlock Then Me._enuState = RouteState.Pending
+
             Select Case enuAction
 
                 Case RouteAction.Set, RouteAction.Lock
@@ -198,6 +222,7 @@ Namespace CTC
                             If Await objElement.Track.States.SetStateValidate(objElement.Track.States(CByte(objElement.State)),
                                                                            objElement.State.ToString, objLocker) = False Then
                                 CtcService.PostMessage(CtcService.MessageCat.Native, $"[{Me.ToString}] contains turnouts that could not be set. Action aborted.")
+                                Me._enuState = enuPrior
                                 Return False
                             End If
 
@@ -210,6 +235,7 @@ Namespace CTC
             ' The event name follows the action, e.g. RouteAction.Lock raises "BeforeLock".
             args = New ScriptEventArgs(Me, "Before" & enuAction.ToString, Nothing, objLocker)
             Await Me.ScriptEventBinder.InvokeHandlersOnCtc(args)
+            Me._enuState = enuPrior
 
             ' A canceled route action returns False, while a canceled release returns True.
             ' Nothing has been changed yet at this point.
@@ -222,8 +248,8 @@ Namespace CTC
             Select Case enuAction
 
                 Case RouteAction.Set, RouteAction.Lock
-                    ' Marking the route Pending before the first await is what makes the check at
-                    ' the top reject overlapping requests while the turnouts move.
+                    ' Marking the route Pending before the turnouts move is what makes the check at
+                    ' the top reject overlapping requests while they move.
                     Await Me.SetStateAndInvoke(Route.RouteState.Pending, objLocker)
                     Me.NotifyObjectChanged(Me)
 
@@ -317,7 +343,13 @@ Namespace CTC
 
             tcs = New TaskCompletionSource(Of Boolean)
 
-            CtcService.Dispatcher.InvokeAsync(Async Sub() tcs.TrySetResult(Await Me.SetRouteOnCtc(enuAction, objLocker)))
+            CtcService.Dispatcher.InvokeAsync(Async Sub()
+                                                  Try
+                                                      tcs.TrySetResult(Await Me.SetRouteOnCtc(enuAction, objLocker))
+                                                  Catch ex As Exception
+                                                      tcs.TrySetException(ex)
+                                                  End Try
+                                              End Sub)
 
             Return tcs.Task
         End Function

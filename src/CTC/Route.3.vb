@@ -19,7 +19,11 @@ Namespace CTC
             ' The work starts on a pool thread, so the caller's synchronization context is not
             ' captured, and the Boolean from SetRouteOnCtc becomes the returned task's result.
             ThreadPool.QueueUserWorkItem(Async Sub()
-                                             tcs.TrySetResult(Await SetRouteOnCtc(enuAction, strUsr))
+                                             Try
+                                                 tcs.TrySetResult(Await SetRouteOnCtc(enuAction, strUsr))
+                                             Catch ex As Exception
+                                                 tcs.TrySetException(ex)
+                                             End Try
                                          End Sub)
             Return tcs.Task
         End Function
@@ -52,6 +56,12 @@ Namespace CTC
                 Return False
             End If
 
+            ' Set and Lock hold the route Pending while they are validated and their scripts run, so a
+            ' request made meanwhile is refused by the check at the top; the state is given back
+            ' before anything changes.
+            Dim enuPrior As RouteState = _enuState
+            If enuAction <> RouteAction.Unlock Then _enuState = RouteState.Pending
+
             ' Determine if the turnout elems can be set.
             Select Case enuAction
                 ' Every turnout is validated before any is moved, so one failure leaves all
@@ -63,6 +73,7 @@ Namespace CTC
                                                                            rteElem.State.ToString,
                                                                            strUsr) Then
                             CtcService.PostMessage(CtcService.MessageCat.Native, $"[{ToString}] contains turnouts that could not be set. Action aborted.")
+                            _enuState = enuPrior
                             Return False
                         End If
                     Next
@@ -71,6 +82,7 @@ Namespace CTC
             ' Invoke Before event.
             Dim scrEvent As ScriptEventArgs = New ScriptEventArgs(Me, $"Before{enuAction}", Nothing, strUsr)
             Await ScriptEventBinder.InvokeHandlersOnCtc(scrEvent)
+            _enuState = enuPrior
             ' Handlers may request cancellation. It is read only after all of them return and
             ' before any state changes.
             If scrEvent.ReqCancel.Value Then

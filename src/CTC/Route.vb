@@ -190,7 +190,13 @@ Namespace CTC
     Else
       CtcIsStoppedException.Check()
       Dim tcsTask As New Threading.Tasks.TaskCompletionSource(Of Boolean)
-      CtcService.Execute(Async Sub() tcsTask.TrySetResult(Await Me.SetRouteOnCtc(enuAction, sctCancelToken)))
+      CtcService.Execute(Async Sub()
+                             Try
+                                 tcsTask.TrySetResult(Await Me.SetRouteOnCtc(enuAction, sctCancelToken))
+                             Catch ex As Exception
+                                 tcsTask.TrySetException(ex)
+                             End Try
+                         End Sub)
       Return tcsTask.Task
     End If
   End Function
@@ -441,8 +447,13 @@ Namespace CTC
     End Select
 
     'Invoke route action script event
+    ' Set and Lock hold the route Pending while the scripts run, so a request made meanwhile is
+    ' refused by the first check; the state is given back before anything else happens.
+    Dim enuPrior As RouteState = _enuState
+    If enuAction <> RouteAction.Unlock Then _enuState = RouteState.Pending
     Dim objScriptEventArgs As New Scripting.ScriptEventArgs(Me, "Before" & enuAction.ToString(), Nothing, sctCancelToken)
     Await ScriptEventBinder.InvokeHandlersOnCtc(objScriptEventArgs)
+    _enuState = enuPrior
     If objScriptEventArgs.ReqCancel.Value Then
       CtcService.PostMessage(CtcService.MessageCat.Native, $"[{Me.ToString()}] action was canceled by user script.")
       Return False

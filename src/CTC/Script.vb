@@ -127,8 +127,8 @@ Public NotInheritable Class Script
     Friend Overrides Sub OnCtcServiceStart()
 
         ' ScriptClass is set only when scripts are compiled with binding; creating a delegate on
-        ' it while it is Nothing would fail.
-        If Scripting.IsScriptBound Then
+        ' it while it is Nothing would fail. A disabled script is not bound.
+        If Scripting.IsScriptBound AndAlso _blnEnabled Then
 
             ' Establish handlers for defined events.  Only do this if the scripts are
             ' bound since the script event handler must be defined. 
@@ -143,7 +143,7 @@ Public NotInheritable Class Script
 
     Friend Overrides Sub OnCtcServiceStop()
 
-        If Scripting.IsScriptBound Then
+        If Scripting.IsScriptBound AndAlso _blnEnabled Then
 
             For Each objEvent As [Event] In _objBoundEvents
                 ' Removal needs a delegate equal to the one bound at start, so ScriptClass must

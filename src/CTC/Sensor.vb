@@ -260,8 +260,12 @@ Namespace CTC
       CtcIsStoppedException.Check()
       Dim objResult As New TaskCompletionSource(Of Boolean)
       CtcService.Execute(Async Sub()
-                           Await SetStateOnCtc(enuState, objPacket, sctCancelToken)
-                           objResult.TrySetResult(True)
+                           Try
+                             Await SetStateOnCtc(enuState, objPacket, sctCancelToken)
+                             objResult.TrySetResult(True)
+                           Catch ex As Exception
+                             objResult.TrySetException(ex)
+                           End Try
                          End Sub)
       Return objResult.Task
     End Function

@@ -56,7 +56,13 @@ Namespace CTC
 
         Public Function OperatePress(requester As Object) As Task(Of Boolean) Implements ISwBrdOperable.OperatePress
             Dim tcs As New TaskCompletionSource(Of Boolean)
-            Task.Run(Async Sub() tcs.TrySetResult(Await OperatePressOnCtc(requester)))
+            Task.Run(Async Sub()
+                         Try
+                             tcs.TrySetResult(Await OperatePressOnCtc(requester))
+                         Catch ex As Exception
+                             tcs.TrySetException(ex)
+                         End Try
+                     End Sub)
             Return tcs.Task
         End Function
 
@@ -70,7 +76,13 @@ Namespace CTC
 
         Public Function OperateRelease(requester As Object) As Task(Of Boolean) Implements ISwBrdOperable.OperateRelease
             Dim tcs As New TaskCompletionSource(Of Boolean)
-            Task.Run(Async Sub() tcs.TrySetResult(Await OperateReleaseOnCtc(requester)))
+            Task.Run(Async Sub()
+                         Try
+                             tcs.TrySetResult(Await OperateReleaseOnCtc(requester))
+                         Catch ex As Exception
+                             tcs.TrySetException(ex)
+                         End Try
+                     End Sub)
             Return tcs.Task
         End Function
 
@@ -99,7 +111,13 @@ Namespace CTC
             Dim tcs As New TaskCompletionSource(Of Boolean)
             ' Same thread-pool wrapper as the operate calls; the task ends with the result of
             ' SetAspectOnCtc.
-            Task.Run(Async Sub() tcs.TrySetResult(Await SetAspectOnCtc(aspect, aspectName, requester)))
+            Task.Run(Async Sub()
+                         Try
+                             tcs.TrySetResult(Await SetAspectOnCtc(aspect, aspectName, requester))
+                         Catch ex As Exception
+                             tcs.TrySetException(ex)
+                         End Try
+                     End Sub)
             Return tcs.Task
         End Function
 

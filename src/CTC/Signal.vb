@@ -155,7 +155,13 @@ Namespace CTC
             If CtcService.IsCurrentThread Then Return OperatePressOnCtc(sctCancelToken)
             CtcIsStoppedException.Check()
             Dim sctTcs As New TaskCompletionSource(Of Boolean)()
-            CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await OperatePressOnCtc(sctCancelToken)))
+            CtcService.Execute(Async Sub()
+                                   Try
+                                       sctTcs.TrySetResult(Await OperatePressOnCtc(sctCancelToken))
+                                   Catch ex As Exception
+                                       sctTcs.TrySetException(ex)
+                                   End Try
+                               End Sub)
             Return sctTcs.Task
         End Function
 
@@ -166,7 +172,13 @@ Namespace CTC
             If CtcService.IsCurrentThread Then Return OperateReleaseOnCtc(sctCancelToken)
             CtcIsStoppedException.Check()
             Dim sctTcs As New TaskCompletionSource(Of Boolean)()
-            CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await OperateReleaseOnCtc(sctCancelToken)))
+            CtcService.Execute(Async Sub()
+                                   Try
+                                       sctTcs.TrySetResult(Await OperateReleaseOnCtc(sctCancelToken))
+                                   Catch ex As Exception
+                                       sctTcs.TrySetException(ex)
+                                   End Try
+                               End Sub)
             Return sctTcs.Task
         End Function
 
@@ -178,7 +190,13 @@ Namespace CTC
             If CtcService.IsCurrentThread Then Return SetAspectOnCtc(_objStates(strAspectName), strAspectName, sctCancelToken)
             CtcIsStoppedException.Check()
             Dim sctTcs As New TaskCompletionSource(Of Boolean)()
-            CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await SetAspectOnCtc(_objStates(strAspectName), strAspectName, sctCancelToken)))
+            CtcService.Execute(Async Sub()
+                                   Try
+                                       sctTcs.TrySetResult(Await SetAspectOnCtc(_objStates(strAspectName), strAspectName, sctCancelToken))
+                                   Catch ex As Exception
+                                       sctTcs.TrySetException(ex)
+                                   End Try
+                               End Sub)
             Return sctTcs.Task
         End Function
 
@@ -384,7 +402,13 @@ Namespace CTC
             If CtcService.IsCurrentThread Then Return SetStateOnCtc(_objStates(strStateName), strStateName, sctCancelToken)
             CtcIsStoppedException.Check()
             Dim sctTcs As New TaskCompletionSource(Of Boolean)()
-            CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await SetStateOnCtc(_objStates(strStateName), strStateName, sctCancelToken)))
+            CtcService.Execute(Async Sub()
+                                   Try
+                                       sctTcs.TrySetResult(Await SetStateOnCtc(_objStates(strStateName), strStateName, sctCancelToken))
+                                   Catch ex As Exception
+                                       sctTcs.TrySetException(ex)
+                                   End Try
+                               End Sub)
             Return sctTcs.Task
         End Function
 
@@ -500,7 +524,13 @@ Namespace CTC
             If CtcService.IsCurrentThread Then Return OperatePressOnCtc(sctCancelToken)
             CtcIsStoppedException.Check()
             Dim sctTcs As New TaskCompletionSource(Of Boolean)()
-            CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await OperatePressOnCtc(sctCancelToken)))
+            CtcService.Execute(Async Sub()
+                                   Try
+                                       sctTcs.TrySetResult(Await OperatePressOnCtc(sctCancelToken))
+                                   Catch ex As Exception
+                                       sctTcs.TrySetException(ex)
+                                   End Try
+                               End Sub)
             Return sctTcs.Task
         End Function
 
@@ -511,7 +541,13 @@ Namespace CTC
             If CtcService.IsCurrentThread Then Return OperateReleaseOnCtc(sctCancelToken)
             CtcIsStoppedException.Check()
             Dim sctTcs As New TaskCompletionSource(Of Boolean)()
-            CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await OperateReleaseOnCtc(sctCancelToken)))
+            CtcService.Execute(Async Sub()
+                                   Try
+                                       sctTcs.TrySetResult(Await OperateReleaseOnCtc(sctCancelToken))
+                                   Catch ex As Exception
+                                       sctTcs.TrySetException(ex)
+                                   End Try
+                               End Sub)
             Return sctTcs.Task
         End Function
 

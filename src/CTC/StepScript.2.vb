@@ -40,6 +40,9 @@ Partial Public NotInheritable Class StepScript
     ''' Script-safe version.
     Private Async Function Execute() As Task Implements IScript.Execute
 
+        ' Each pass runs one step; the next step runs in the next pass, after a yield that lets a
+        ' queued stop run, so a long or looping run does not nest calls.
+        Do
         ' Use a "Try..." structure to catch errors in a particular step,
         ' allowing the rest of the scripts to run even if one step fails.
         Try
@@ -68,14 +71,14 @@ Partial Public NotInheritable Class StepScript
             Return
         ElseIf _intStepPos < _objSteps.Count - 1 Then
             _intStepPos = CUInt(_intStepPos + 1) : NotifyObjectChanged(Me)
-            Await Execute()
+            Await Task.Yield()
         Else ' We're at the end of the line.
             ' The position is reset before the loop check, so a script that completes also starts
             ' again from the first step. No pause is added here; any wait at the end belongs to
             ' the last step itself.
             _intStepPos = 0 : NotifyObjectChanged(Me)
             If Me.Loop Then
-                Await Execute()
+                Await Task.Yield()
             Else
                 _objCTS.Cancel() ' Hopefully this will eliminate the race condition
                 _objCTS.Dispose() : _objCTS = Nothing
@@ -84,6 +87,7 @@ Partial Public NotInheritable Class StepScript
                 Return
             End If
         End If ' A stop was requested
+        Loop
 
     End Function
 

@@ -255,8 +255,12 @@ Namespace CTC
         Dim objTcs As New TaskCompletionSource(Of Boolean)()
         CtcService.Execute(
           Async Sub()
-            Await Me.StartAtOnCtc(intIdx)
-            objTcs.TrySetResult(True)
+            Try
+              Await Me.StartAtOnCtc(intIdx)
+              objTcs.TrySetResult(True)
+            Catch ex As Exception
+              objTcs.TrySetException(ex)
+            End Try
           End Sub)
         Return objTcs.Task
       End If
@@ -384,9 +388,10 @@ Namespace CTC
           _intStepPos = 0
           NotifyObjectChanged(Me)
           If [Loop] Then
-            ' The next step runs in a nested Execute call, so the outermost call finishes only
-            ' when the whole run stops or completes.
-            Await Execute()
+            ' The next step runs in the next pass of this loop, after a yield that lets a queued
+            ' stop run, so the call finishes only when the whole run stops or completes.
+            Await Task.Yield()
+            Continue Do
           Else
             ' Cancel before Dispose, so anything still holding the token sees it cancelled.
             _objCTS.Cancel()
@@ -401,7 +406,8 @@ Namespace CTC
         Else
           _intStepPos += 1
           NotifyObjectChanged(Me)
-          Await Execute()
+          Await Task.Yield()
+          Continue Do
         End If
         Exit Do
       Loop

@@ -19,7 +19,13 @@ Partial Public NotInheritable Class Track
     Public Function SetStateAsync(objTarget As CtcState, strBy As String, strStateName As String) As Task(Of Boolean)
         Dim tcs As New TaskCompletionSource(Of Boolean)
         ' The result of SetStateOnCtc becomes the result of the returned task.
-        Dim doSet As Action = Async Sub() tcs.TrySetResult(Await Me.SetStateOnCtc(objTarget, strStateName, strBy))
+        Dim doSet As Action = Async Sub()
+                                     Try
+                                         tcs.TrySetResult(Await Me.SetStateOnCtc(objTarget, strStateName, strBy))
+                                     Catch ex As Exception
+                                         tcs.TrySetException(ex)
+                                     End Try
+                                 End Sub
         doSet()
         Return tcs.Task
     End Function
@@ -27,7 +33,13 @@ Partial Public NotInheritable Class Track
     ''' <summary>Presses the button in.</summary>
     Public Function OperatePress(strBy As String) As Task(Of Boolean) Implements ISwBrdOperable.OperatePress
         Dim tcs As New TaskCompletionSource(Of Boolean)
-        Dim doPress As Action = Async Sub() tcs.TrySetResult(Await Me.OperatePressOnCtc(strBy))
+        Dim doPress As Action = Async Sub()
+                                     Try
+                                         tcs.TrySetResult(Await Me.OperatePressOnCtc(strBy))
+                                     Catch ex As Exception
+                                         tcs.TrySetException(ex)
+                                     End Try
+                                 End Sub
         doPress()
         Return tcs.Task
     End Function
@@ -35,7 +47,13 @@ Partial Public NotInheritable Class Track
     ''' <summary>Pulls the button back out.</summary>
     Public Function OperateRelease(strBy As String) As Task(Of Boolean) Implements ISwBrdOperable.OperateRelease
         Dim tcs As New TaskCompletionSource(Of Boolean)
-        Dim doRelease As Action = Async Sub() tcs.TrySetResult(Await Me.OperateReleaseOnCtc(strBy))
+        Dim doRelease As Action = Async Sub()
+                                     Try
+                                         tcs.TrySetResult(Await Me.OperateReleaseOnCtc(strBy))
+                                     Catch ex As Exception
+                                         tcs.TrySetException(ex)
+                                     End Try
+                                 End Sub
         doRelease()
         Return tcs.Task
     End Function

@@ -353,7 +353,13 @@ Namespace CTC
                 Dim sctTcs As New Threading.Tasks.TaskCompletionSource(Of Boolean)()
                 ' The caller's task finishes only when the CTC-side operation has finished and its
                 ' result has been set here.
-                CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await OperatePressOnCtc(sctCancelToken)))
+                CtcService.Execute(Async Sub()
+                                       Try
+                                           sctTcs.TrySetResult(Await OperatePressOnCtc(sctCancelToken))
+                                       Catch ex As Exception
+                                           sctTcs.TrySetException(ex)
+                                       End Try
+                                   End Sub)
                 Return sctTcs.Task
             End If
 
@@ -393,7 +399,13 @@ Namespace CTC
                 Dim sctTcs As New Threading.Tasks.TaskCompletionSource(Of Boolean)()
                 ' The caller's task completes with the result of the CTC-side release, including
                 ' any state change it triggered.
-                CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await OperateReleaseOnCtc(sctCancelToken)))
+                CtcService.Execute(Async Sub()
+                                       Try
+                                           sctTcs.TrySetResult(Await OperateReleaseOnCtc(sctCancelToken))
+                                       Catch ex As Exception
+                                           sctTcs.TrySetException(ex)
+                                       End Try
+                                   End Sub)
                 Return sctTcs.Task
             End If
 
@@ -510,7 +522,13 @@ Namespace CTC
                 Dim sctTcs As New Threading.Tasks.TaskCompletionSource(Of Boolean)()
                 ' The caller's task completes with the result from the CTC side: False if
                 ' validation or the client rejected the state.
-                CtcService.Execute(Async Sub() sctTcs.TrySetResult(Await SetStateOnCtc(objState, strGivenKey, sctCancelToken)))
+                CtcService.Execute(Async Sub()
+                                       Try
+                                           sctTcs.TrySetResult(Await SetStateOnCtc(objState, strGivenKey, sctCancelToken))
+                                       Catch ex As Exception
+                                           sctTcs.TrySetException(ex)
+                                       End Try
+                                   End Sub)
                 Return sctTcs.Task
             End If
         End Function

@@ -171,6 +171,7 @@ Namespace Loconet
         End Sub
 
         Public Sub [Stop]()
+            Dim lstUnsent As New List(Of Packet)
             SyncLock _objTxToken
 
                 ' Stop Loconet service thread
@@ -181,6 +182,11 @@ Namespace Loconet
                     If _objTxThread.IsAlive Then _objTxThread.Join()
                     _objTxThread = Nothing
                 End If
+
+                ' Packets still queued, and the one being sent, end as not sent once the lock is
+                ' released (a cancel callback may be waiting on it).
+                If _objTxQueues IsNot Nothing Then lstUnsent.AddRange(_objTxQueues.PriorityQueue.Concat(_objTxQueues.NormalQueue))
+                If _objTxRxSync IsNot Nothing AndAlso _objTxRxSync.AssertedPacket IsNot Nothing Then lstUnsent.Add(_objTxRxSync.AssertedPacket)
 
                 ' Close serial port
                 If _objSerialPort IsNot Nothing Then
@@ -203,6 +209,9 @@ Namespace Loconet
                 _blnIsStarted = False
 
             End SyncLock
+            For Each objPacket As Packet In lstUnsent
+                If objPacket.OnTxComplete IsNot Nothing Then objPacket.OnTxComplete()
+            Next
         End Sub
 
         Public Function TxPacket(ByVal objPacket As Packet, Optional ByVal sctCancelToken As CancellationToken = Nothing) As Task(Of Boolean)
@@ -245,7 +254,7 @@ Namespace Loconet
                                              ' The task's result is True only when the echo was
                                              ' seen; it says nothing about whether a response
                                              ' arrived.
-                                             objTaskComplSrc.TrySetResult(_objTxRxSync.EchoeReceived)
+                                             objTaskComplSrc.TrySetResult(_objTxRxSync IsNot Nothing AndAlso _objTxRxSync.EchoeReceived)
                                              objCancelReg.Dispose()
                                          End Sub
                 SyncLock _objTxToken
@@ -396,10 +405,12 @@ Namespace Loconet
             Dim intBytesRead As Integer
             Try
                 ' Any exception from reading, parsing or a RxPacketOnWorkerThread handler is
-                ' swallowed here, and the rest of that read is dropped.
+                ' swallowed here, and the rest of that read and the packet being built are dropped.
                 intBytesRead = _objSerialPort.Read(_bytaRxBuf, 0, _objSerialPort.BytesToRead)
                 ProccessBytes(intBytesRead)
             Catch
+                _objRxBytes?.Clear()
+                _srtRxPakLen = 0
             End Try
 
         End Sub
