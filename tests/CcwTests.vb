@@ -38,6 +38,7 @@ Public Class CcwTests
         Assert.Null(objService.Start())
         Try
             Assert.True(objService.IsStarted)
+            Assert.Null(objService.Start())
 
             ' Wrapped packets go out as their wrapped packets; the echo comes back wrapped again.
             Dim objSwitch As New Ccw.PkSetSwitch With {.Switch = 134, .State = SwitchState.Straight}
@@ -65,6 +66,7 @@ Public Class CcwTests
             _objStation.Inject(Pk(&HE7, &HE, 5, &H33, 3, 0, 0, 7, 0, 0, 0, 0, 0))
             WaitFor(Function() Received(Of Ccw.PkInput)(objaRx).Any AndAlso Received(Of Ccw.PkSwitchInput)(objaRx).Any AndAlso
                                Received(Of Ccw.PkLocoSlot)(objaRx).Any(Function(p) p.Slot = 5 AndAlso p.Address = 3))
+            Assert.Single(Received(Of Ccw.PkInput)(objaRx))
         Finally
             objService.Stop()
         End Try

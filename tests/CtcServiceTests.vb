@@ -11,6 +11,7 @@ Public Class CtcServiceTests
     <Fact>
     Public Sub StartOnStandIn_BroadcastsStatesQueriesSensorsAndStops()
         AddTurnout(5)
+        CtcService.Tracks.Add(New Track(Track.TrackType.TurnoutLeft, 3))   ' no states yet: nothing to broadcast
         CtcService.Start()
         Assert.True(CtcService.IsStarted)
         Assert.True(CtcService.LoconetService.IsStarted)

@@ -28,10 +28,10 @@ Namespace CTC
         ''' </summary>
         ''' <remarks></remarks>
         Private Shared Async Function BroadcastStates() As Task
-            ' Only turnouts are sent. Turnouts and signals are not checked for an empty state
-            ' list, so each must hold an entry for its current state.
+            ' Only turnouts are sent. A turnout or signal with no states yet, like an accessory, has
+            ' no entry for its current state and is skipped.
             For Each t As Track In CtcService.Tracks
-                If Not t.IsTurnout Then
+                If Not t.IsTurnout OrElse t.States.Count <= 0 Then
                     Continue For
                 End If
                 ' A pending item is reported and skipped. The loop goes on with the rest, and the
@@ -49,6 +49,7 @@ Namespace CTC
                 Next
             Next
             For Each s As Signal In CtcService.Signals
+                If s.States.Count <= 0 Then Continue For
                 If s.States._enuDisposition = PkStatesList.StateDisposition.Pending Then
                     PostMessage(MessageCat.Error, String.Format("Could not broadcast the state for [{0}] because " &
                                                       "it is in a pending disposition.",

@@ -85,7 +85,9 @@ Public Class LoconetService
       Return exError.Message
     Else
       ' The handler is attached only after a successful start. RaiseEvent is synchronous, so
-      ' clients receive RxPacket on whatever thread raises RxPacketOnWorkerThread.
+      ' clients receive RxPacket on whatever thread raises RxPacketOnWorkerThread. A second Start
+      ' attaches it only once.
+      RemoveHandler _objLoconetService.RxPacketOnWorkerThread, AddressOf RxPacket_
       AddHandler _objLoconetService.RxPacketOnWorkerThread, AddressOf RxPacket_
     End If
   End Function
