@@ -84,19 +84,19 @@ Public NotInheritable Class CalledOnCtcThreadException
 End Class
 
 ''' <summary>
-''' _strMessage holds the property name. For "Mode" with allowed "A, B", Message gives "Value given
+''' _strProperty holds the property name. For "Mode" with allowed "A, B", Message gives "Value given
 ''' for [Mode] is not valid." and, on a new line, "Valid values: [A, B]."
 ''' </summary>
 Public NotInheritable Class InvalidPropertyValueException
     Inherits ApplicationException
 
-    Private _strMessage As String
+    Private _strProperty As String
     Private _strAllowedValues As String
 
     Public Sub New(ByVal strProperty As String, _
         ByVal strAllowedValues As String)
 
-        _strMessage = strProperty
+        _strProperty = strProperty
         _strAllowedValues = strAllowedValues
 
     End Sub
@@ -108,7 +108,7 @@ Public NotInheritable Class InvalidPropertyValueException
 
             Return String.Format("Value given for [{0}] is not valid." & Environment.NewLine & _
                 "Valid values: [{1}].", _
-                _strMessage, _strAllowedValues)
+                _strProperty, _strAllowedValues)
 
         End Get
     End Property
