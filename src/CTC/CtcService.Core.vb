@@ -379,7 +379,7 @@ Namespace CTC
         Public Shared Sub Save(objStream As Stream, enuContent As SerializationContent)
             _enuSerializationContent = enuContent
             Dim objFormatter As New BinaryFormatter(Nothing, New StreamingContext(StreamingContextStates.All, enuContent))
-            objFormatter.Serialize(objStream, DirectCast(GetLists(), Object()))
+            objFormatter.Serialize(objStream, GetLists())
         End Sub
 
         Public Shared Sub Save(strFileName As String, enuContent As SerializationContent)

@@ -367,7 +367,7 @@ Namespace CTC
             ''' <summary>The timestamp of the packet.</summary>
             Public Property Time() As Double
                 Get
-                    Return CType(_dblTime, Double)
+                    Return _dblTime
                 End Get
                 Set(ByVal value As Double)
                     _dblTime = value

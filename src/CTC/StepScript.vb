@@ -352,7 +352,7 @@ Namespace CTC
         Await ScriptEventBinder.InvokeHandlersOnCtc(New ScriptEventArgs(Me, "Started", Nothing, Nothing))
         Await Execute()
         Exit Do
-      Loop : Exit Function
+      Loop
     End Function
     Private Async Function Execute() As Task
       Do ' allow premature exit
