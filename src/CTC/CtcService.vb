@@ -1,7 +1,3 @@
-Imports System.ServiceModel
-Imports System.ServiceModel.Description
-Imports RRAutoLib.SequenceManagers
-Imports RRAutoLib.StateMachines
 Imports RRAutoLib.Loconet
 
 Namespace CTC
