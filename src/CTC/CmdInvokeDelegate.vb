@@ -24,7 +24,7 @@ Friend NotInheritable Class CmdInvokeDelegate
 
     End Sub
 
-    Private Sub ICommand_Execute() Implements ICmdExecute.Execute
+    Private Sub ICmdExecute_Execute() Implements ICmdExecute.Execute
 
         Me.Execute()
 

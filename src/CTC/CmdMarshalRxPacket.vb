@@ -23,7 +23,7 @@ Friend NotInheritable Class CmdMarshalRxPacket
 
     End Sub
 
-    Private Sub ICommand_Execute() Implements ICmdExecute.Execute
+    Private Sub ICmdExecute_Execute() Implements ICmdExecute.Execute
 
         Me.Execute()
 
