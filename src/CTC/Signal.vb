@@ -39,10 +39,10 @@ Namespace CTC
 
                 Case SerializationContent.State
                     ' As for a turnout, the saved aspect goes into the live signal with the same ID.
-                    Dim i As Signal = CtcService.Signals(ID)
-                    If i IsNot Nothing Then
-                        i.States._bytCurrentState = info.GetByte("CurrentState")
-                        i.States._enuDisposition = CType(info.GetValue("Disposition", GetType(Object)), PkStatesList.StateDisposition)
+                    Dim objSignal As Signal = CtcService.Signals(ID)
+                    If objSignal IsNot Nothing Then
+                        objSignal.States._bytCurrentState = info.GetByte("CurrentState")
+                        objSignal.States._enuDisposition = CType(info.GetValue("Disposition", GetType(Object)), PkStatesList.StateDisposition)
                     End If
 
             End Select
@@ -296,10 +296,10 @@ Namespace CTC
 
                 Case SerializationContent.State
                     ' As for a turnout, the saved state goes into the live accessory with the same ID.
-                    Dim i As Accessory = CtcService.Accessories(ID)
-                    If i IsNot Nothing Then
-                        i.States._bytCurrentState = info.GetByte("CurrentState")
-                        i.States._enuDisposition = CType(info.GetValue("Disposition", GetType(Object)), PkStatesList.StateDisposition)
+                    Dim objAccessory As Accessory = CtcService.Accessories(ID)
+                    If objAccessory IsNot Nothing Then
+                        objAccessory.States._bytCurrentState = info.GetByte("CurrentState")
+                        objAccessory.States._enuDisposition = CType(info.GetValue("Disposition", GetType(Object)), PkStatesList.StateDisposition)
                     End If
 
             End Select

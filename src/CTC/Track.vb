@@ -65,12 +65,12 @@ Namespace CTC
                     ' A State stream does not produce a usable track. The saved switch state is
                     ' copied into the live track with the same ID that is already registered, and
                     ' this new instance is left almost empty.
-                    Dim i As Track = CtcService.Tracks(ID)
+                    Dim objTrack As Track = CtcService.Tracks(ID)
                     ' If there is no registered track with that ID, or it is plain track, the
                     ' saved state values are dropped without an error.
-                    If i IsNot Nothing AndAlso i.IsTurnout Then
-                        i.States._bytCurrentState = info.GetByte("CurrentState")
-                        i.States._enuDisposition = CType(info.GetValue("Disposition", GetType(Object)), PkStatesList.StateDisposition)
+                    If objTrack IsNot Nothing AndAlso objTrack.IsTurnout Then
+                        objTrack.States._bytCurrentState = info.GetByte("CurrentState")
+                        objTrack.States._enuDisposition = CType(info.GetValue("Disposition", GetType(Object)), PkStatesList.StateDisposition)
                     End If
 
             End Select
