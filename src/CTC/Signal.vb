@@ -208,11 +208,11 @@ Namespace CTC
         ''' </summary>
         ''' <returns>Always True.</returns>
         ''' <remarks></remarks>
-        Private Async Function OperatePressOnCtc(sender As Threading.CancellationToken) As Task(Of Boolean)
-            Dim evtA As New Scripting.ScriptEventArgs(Me, "BeforeOperatePress", Nothing, sender)
+        Private Async Function OperatePressOnCtc(sctCancelToken As Threading.CancellationToken) As Task(Of Boolean)
+            Dim sctEventArgs As New Scripting.ScriptEventArgs(Me, "BeforeOperatePress", Nothing, sctCancelToken)
             ' Press only runs the handlers. A cancel request set here is never read, and the
             ' result is always True.
-            Await ScriptEventBinder.InvokeHandlersOnCtc(evtA)
+            Await ScriptEventBinder.InvokeHandlersOnCtc(sctEventArgs)
             Return True
         End Function
 
@@ -222,22 +222,22 @@ Namespace CTC
         ''' </summary>
         ''' <returns>The result of setting the next aspect, or True if there is none or the operation was canceled.</returns>
         ''' <remarks></remarks>
-        Private Async Function OperateReleaseOnCtc(sender As Threading.CancellationToken) As Task(Of Boolean)
-            Dim evtA As New Scripting.ScriptEventArgs(Me, "BeforeOperateRelease", Nothing, sender)
-            Await ScriptEventBinder.InvokeHandlersOnCtc(evtA)
+        Private Async Function OperateReleaseOnCtc(sctCancelToken As Threading.CancellationToken) As Task(Of Boolean)
+            Dim sctEventArgs As New Scripting.ScriptEventArgs(Me, "BeforeOperateRelease", Nothing, sctCancelToken)
+            Await ScriptEventBinder.InvokeHandlersOnCtc(sctEventArgs)
             ' Cancellation is read only after all handlers have finished. A canceled release still
             ' returns True, so callers cannot tell it from a completed one. The posted message is
             ' the only trace of the cancel.
-            If evtA.ReqCancel.Value Then
+            If sctEventArgs.ReqCancel.Value Then
                 CtcService.PostMessage(CtcService.MessageCat.Native, $"Native operation for [{ToString()}] was canceled by user script.")
                 Return True
             End If
             ' If there is no next aspect, nothing is set and True is returned.
-            Dim s As PkStatesList.State = States.Next
-            If s IsNot Nothing Then
+            Dim objState As PkStatesList.State = States.Next
+            If objState IsNot Nothing Then
                 ' The symbol's own name is passed as the state name, so validation receives a
                 ' matching symbol and name.
-                Return Await SetAspectOnCtc(s, s.Name, sender) ' set next state
+                Return Await SetAspectOnCtc(objState, objState.Name, sctCancelToken) ' set next state
             End If
             Return True
         End Function
@@ -248,11 +248,11 @@ Namespace CTC
         ''' </summary>
         ''' <returns>The result of performing the aspect, or False if it is not valid.</returns>
         ''' <remarks></remarks>
-        Private Async Function SetAspectOnCtc(state As PkStatesList.State, stateName As String, sender As Threading.CancellationToken) As Task(Of Boolean)
+        Private Async Function SetAspectOnCtc(objState As PkStatesList.State, strStateName As String, sctCancelToken As Threading.CancellationToken) As Task(Of Boolean)
             ' Perform runs only after validation succeeds. A rejected aspect returns False and
             ' SetStatePerform is never called.
-            If Await _objStates.SetStateValidate(state, stateName, sender) Then
-                Return Await _objStates.SetStatePerform(state, False, sender)
+            If Await _objStates.SetStateValidate(objState, strStateName, sctCancelToken) Then
+                Return Await _objStates.SetStatePerform(objState, False, sctCancelToken)
             End If
             Return False
         End Function
@@ -420,11 +420,11 @@ Namespace CTC
         ''' </summary>
         ''' <returns>The result of performing the state, or False if it is not valid.</returns>
         ''' <remarks></remarks>
-        Private Async Function SetStateOnCtc(state As PkStatesList.State, stateName As String, sender As Threading.CancellationToken) As Task(Of Boolean)
+        Private Async Function SetStateOnCtc(objState As PkStatesList.State, strStateName As String, sctCancelToken As Threading.CancellationToken) As Task(Of Boolean)
             ' This uses the same validate-then-perform order as Signal.SetAspectOnCtc. An invalid
             ' state returns False without performing.
-            If Await _objStates.SetStateValidate(state, stateName, sender) Then
-                Return Await _objStates.SetStatePerform(state, False, sender)
+            If Await _objStates.SetStateValidate(objState, strStateName, sctCancelToken) Then
+                Return Await _objStates.SetStatePerform(objState, False, sctCancelToken)
             End If
             Return False
         End Function
@@ -562,10 +562,10 @@ Namespace CTC
         ''' </returns>
         ''' <remarks>
         ''' </remarks>
-        Private Async Function OperatePressOnCtc(sender As Threading.CancellationToken) As Task(Of Boolean)
-            Dim evtA As New Scripting.ScriptEventArgs(Me, "BeforeOperatePress", Nothing, sender)
+        Private Async Function OperatePressOnCtc(sctCancelToken As Threading.CancellationToken) As Task(Of Boolean)
+            Dim sctEventArgs As New Scripting.ScriptEventArgs(Me, "BeforeOperatePress", Nothing, sctCancelToken)
             ' As with Signal press, a cancel request from these handlers is never read.
-            Await ScriptEventBinder.InvokeHandlersOnCtc(evtA)
+            Await ScriptEventBinder.InvokeHandlersOnCtc(sctEventArgs)
             Return True
         End Function
 
@@ -578,11 +578,11 @@ Namespace CTC
         ''' </returns>
         ''' <remarks>
         ''' </remarks>
-        Private Async Function OperateReleaseOnCtc(sender As Threading.CancellationToken) As Task(Of Boolean)
-            Dim evtA As New Scripting.ScriptEventArgs(Me, "BeforeOperateRelease", Nothing, sender)
+        Private Async Function OperateReleaseOnCtc(sctCancelToken As Threading.CancellationToken) As Task(Of Boolean)
+            Dim sctEventArgs As New Scripting.ScriptEventArgs(Me, "BeforeOperateRelease", Nothing, sctCancelToken)
             ' Unlike Signal release, nothing happens after the handlers. There is no aspect step,
             ' and ReqCancel is never checked.
-            Await ScriptEventBinder.InvokeHandlersOnCtc(evtA)
+            Await ScriptEventBinder.InvokeHandlersOnCtc(sctEventArgs)
             Return True
         End Function
     End Class
