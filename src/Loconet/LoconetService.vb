@@ -511,30 +511,30 @@ Namespace Loconet
                 Select Case _objRxBytes(0)
 
                     ' Generic behaviors
-                    Case &H81 : objPacket = New PkBusy
-                    Case &H82 : objPacket = New PkSetPowerOff
-                    Case &H83 : objPacket = New PkSetPowerOn
-                    Case &H85 : objPacket = New PkSetEmergStop
-                    Case &HA0 : objPacket = New PkSetSlotSpeed
-                    Case &HA1 : objPacket = New PkSetSlotDirFunc
-                    Case &HA2 : objPacket = New PkSetSlotFunc5to8
-                    Case &HA3 : objPacket = New PkSetSlotFunc9to12
-                    Case &HB0 : objPacket = New PkSetSwitch
-                    Case &HB1 : objPacket = New PkSwitchInput
-                    Case &HB2 : objPacket = New PkInput
-                    Case &HB4 : objPacket = New PkLongAck
-                    Case &HB5 : objPacket = New PkSlotStatus
-                    Case &HB8 : objPacket = New PkSlotUnlink
-                    Case &HB9 : objPacket = New PkSlotLink
-                    Case &HBA : objPacket = New PkSlotMove
-                    Case &HBB : objPacket = New PkReqSlotData
-                    Case &HBC : objPacket = New PkGetSwitchState
-                    Case &HBE : objPacket = New PkSetLocoAdrExp
-                    Case &HBF : objPacket = New PkSetLocoAdr
-                    Case &HD0 : objPacket = New PkMultiSense
-                    Case &HD4 : objPacket = New PkSlotCommand
-                    Case &HD5 : objPacket = New PkLocoCommand
-                    Case &HE4
+                    Case OpCodes.OPC_BUSY : objPacket = New PkBusy
+                    Case OpCodes.OPC_GPOFF : objPacket = New PkSetPowerOff
+                    Case OpCodes.OPC_GPON : objPacket = New PkSetPowerOn
+                    Case OpCodes.OPC_IDLE : objPacket = New PkSetEmergStop
+                    Case OpCodes.OPC_LOCO_SPD : objPacket = New PkSetSlotSpeed
+                    Case OpCodes.OPC_LOCO_DIRF : objPacket = New PkSetSlotDirFunc
+                    Case OpCodes.OPC_LOCO_SND : objPacket = New PkSetSlotFunc5to8
+                    Case OpCodes.OPC_LOCO_F912 : objPacket = New PkSetSlotFunc9to12
+                    Case OpCodes.OPC_SW_REQ : objPacket = New PkSetSwitch
+                    Case OpCodes.OPC_SW_REP : objPacket = New PkSwitchInput
+                    Case OpCodes.OPC_INPUT_REP : objPacket = New PkInput
+                    Case OpCodes.OPC_LONG_ACK : objPacket = New PkLongAck
+                    Case OpCodes.OPC_SLOT_STAT1 : objPacket = New PkSlotStatus
+                    Case OpCodes.OPC_UNLINK_SLOTS : objPacket = New PkSlotUnlink
+                    Case OpCodes.OPC_LINK_SLOTS : objPacket = New PkSlotLink
+                    Case OpCodes.OPC_MOVE_SLOTS : objPacket = New PkSlotMove
+                    Case OpCodes.OPC_RQ_SL_DATA : objPacket = New PkReqSlotData
+                    Case OpCodes.OPC_SW_STATE : objPacket = New PkGetSwitchState
+                    Case OpCodes.OPC_LOCO_ADR_P2 : objPacket = New PkSetLocoAdrExp
+                    Case OpCodes.OPC_LOCO_ADR : objPacket = New PkSetLocoAdr
+                    Case OpCodes.OPC_MULTI_SENSE : objPacket = New PkMultiSense
+                    Case OpCodes.OPC_EXP_SLOT_CMD : objPacket = New PkSlotCommand
+                    Case OpCodes.OPC_EXP_LOCO_CMD : objPacket = New PkLocoCommand
+                    Case OpCodes.OPC_LISSY_UPDATE
                         Select Case _objRxBytes(1)
                             Case &HA
                             Case &HB
@@ -543,7 +543,7 @@ Namespace Loconet
                             Case &H8 : objPacket = New PkLissy
                         End Select
 
-                    Case &HE5
+                    Case OpCodes.OPC_PEER_XFER
                         Select Case _objRxBytes(1)
                             Case 9 : objPacket = New PkFind
                             Case 16
@@ -552,8 +552,8 @@ Namespace Loconet
                                     Case Else : objPacket = New PkPeerXfer
                                 End Select
                         End Select
-                    Case &HE6, &HEE : objPacket = New PkRdWrSlotDataExp
-                    Case &HE7, &HEF
+                    Case OpCodes.OPC_SL_RD_DATA_P2, OpCodes.OPC_WR_SL_DATA_P2 : objPacket = New PkRdWrSlotDataExp
+                    Case OpCodes.OPC_SL_RD_DATA, OpCodes.OPC_WR_SL_DATA
                         ' The third byte selects the slot-data variant: 0, 1 to 120, 123, 124 and
                         ' 127 each map to a type, and any other value falls back to
                         ' PkRdWrSlotData.
@@ -566,7 +566,7 @@ Namespace Loconet
                             Case Else : objPacket = New PkRdWrSlotData
                         End Select
 
-                    Case &HED
+                    Case OpCodes.OPC_IMM_PACKET
                         Select Case _objRxBytes(1)
                             Case 11
                                 objPacket = New PkImmediate
