@@ -168,7 +168,7 @@ Public Module BitWise
     '-----------------------------------------------------------------------------------------------
     Friend Sub SetDS54InputType(ByRef bytDataByte As Byte, ByVal Value As DS54InputType)
         ' Value is expected to be 0 or 1; it is shifted into bit 5 unmasked.
-        bytDataByte = CByte((CByte(Value) << 5)) Or (bytDataByte And &HDFS)
+        bytDataByte = (CByte(Value) << 5) Or (bytDataByte And &HDFS)
     End Sub
 
 #End Region

@@ -27,7 +27,7 @@ Namespace Loconet
             Await in_objLocoNet.TxPacket(New PkDccProgram(True, in_objAddress, 18,
                                                   CByte((in_usAddress And &HFF)), in_enuProgMode))
             Await in_objLocoNet.TxPacket(New PkDccProgram(True, in_objAddress, 29,
-                                                  CByte(38), in_enuProgMode))
+                                                  38, in_enuProgMode))
         End Function
 
 #End Region
