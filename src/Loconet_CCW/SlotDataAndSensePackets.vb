@@ -1,8 +1,5 @@
 Namespace Loconet_CCW
 
-
-#Region "FORMERLY IN CL_LocoNet_Packets.vb"
-
     ''' <summary>
     ''' The three GUIDs are the COM class, interface and event IDs. Changing any of them breaks COM
     ''' clients built or registered against the current values.
@@ -484,7 +481,5 @@ Namespace Loconet_CCW
 #End Region
 
     End Class
-
-#End Region
 
 End Namespace
