@@ -121,12 +121,12 @@ Namespace Loconet_CCW
         ''' packet is left unchanged.
         ''' </summary>
         Public Sub SetFunction(ByVal bytFuncIdx As Byte, ByVal enuOnOffState As Loconet.OnOff)
-            Dim abytTemp() As Loconet.OnOff
-            abytTemp = CType(_objWrappedClass, Loconet.PkSetSlotDirFunc).Functions
-            abytTemp(bytFuncIdx) = enuOnOffState
+            Dim objFunctions() As Loconet.OnOff
+            objFunctions = CType(_objWrappedClass, Loconet.PkSetSlotDirFunc).Functions
+            objFunctions(bytFuncIdx) = enuOnOffState
             ' The modified array is written back through the packet's setter, so the packet
             ' receives the change whether or not its getter handed out a copy.
-            CType(_objWrappedClass, Loconet.PkSetSlotDirFunc).Functions = abytTemp
+            CType(_objWrappedClass, Loconet.PkSetSlotDirFunc).Functions = objFunctions
         End Sub
 #End Region
 
