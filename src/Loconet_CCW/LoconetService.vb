@@ -92,7 +92,7 @@ Public Class LoconetService
     End If
   End Function
 
-  ' Handles the IService.RxPacket event.
+  ' Handles the wrapped service's RxPacketOnWorkerThread event.
   Private Sub RxPacket_(ByVal objPacket As Loconet.Packet)
     ' The first matching TypeOf wins, so a subtype must be listed before its base type. A packet
     ' of any type not listed raises no event. TryCast cannot yield Nothing in any case below,
