@@ -184,36 +184,36 @@ Partial Public Module CompilerService
 
             Else 'Begin Marker
 
-                Dim sMarker As String
+                Dim strLocation As String
 
                 ' Markers without an ID, such as '•Assembly, split into one part and use the bare
                 ' name as their location.
-                Dim straExampleSCodeMarker As String() = straScriptLines(intCurrLinePos - 1).Split(New Char() {"-"c})
-                If straExampleSCodeMarker.Count = 2 Then
+                Dim straMarkerParts As String() = straScriptLines(intCurrLinePos - 1).Split(New Char() {"-"c})
+                If straMarkerParts.Count = 2 Then
 
-                    Dim gScriptId As Guid = New Guid(straExampleSCodeMarker(1))
+                    Dim gScriptId As Guid = New Guid(straMarkerParts(1))
 
-                    Dim straScriptType As String
+                    Dim strScriptType As String
                     ' For example, "EventScriptUserCode" becomes "EventScript", which gives the
                     ' location "EventScript: <name>".
                     If strMarkerName.EndsWith("UserCode") Then
-                        straScriptType = strMarkerName.Replace("UserCode", "")
+                        strScriptType = strMarkerName.Replace("UserCode", "")
                     Else
-                        straScriptType = strMarkerName
+                        strScriptType = strMarkerName
                     End If
-                    Dim straScriptName As String
+                    Dim strScriptName As String
                     Select Case True
-                        Case strMarkerName.StartsWith("EventScript") : straScriptName = CtcService.EventScripts(gScriptId).Name
-                        Case strMarkerName.StartsWith("StepScript") : straScriptName = CtcService.StepScripts(gScriptId).Name
-                        Case strMarkerName.StartsWith("GlobalScript") : straScriptName = CtcService.GlobalScripts(gScriptId).Name
+                        Case strMarkerName.StartsWith("EventScript") : strScriptName = CtcService.EventScripts(gScriptId).Name
+                        Case strMarkerName.StartsWith("StepScript") : strScriptName = CtcService.StepScripts(gScriptId).Name
+                        Case strMarkerName.StartsWith("GlobalScript") : strScriptName = CtcService.GlobalScripts(gScriptId).Name
                     End Select
-                    sMarker = $"{straScriptType}: {straScriptName}"
+                    strLocation = $"{strScriptType}: {strScriptName}"
 
                 Else
-                    sMarker = strMarkerName
+                    strLocation = strMarkerName
                 End If
 
-                objMarkers.Push(New With {.Context = strMarkerName, .Location = sMarker, .Line = intCurrLinePos})
+                objMarkers.Push(New With {.Context = strMarkerName, .Location = strLocation, .Line = intCurrLinePos})
 
             End If
 
