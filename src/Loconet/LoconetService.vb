@@ -330,6 +330,9 @@ Namespace Loconet
                             Monitor.Wait(_objTxQueues)
                         End If
                     End While
+                    ' Held as the asserted packet from here, so Stop finds it while it is being sent;
+                    ' MatchNeeded stays None until it is written.
+                    _objTxRxSync.AssertedPacket = objPacket
                 End SyncLock
 
                 ' Set parity byte
@@ -339,7 +342,7 @@ Namespace Loconet
                 ' echo.
                 objPacket.IsEchoe = True
 
-                ' The write and the setup of AssertedPacket happen under this lock, so
+                ' The write and the setup of the match happen under this lock, so
                 ' CreatePacket on the RX thread cannot test for the echo until Monitor.Wait
                 ' releases it.
                 SyncLock _objTxRxSync
@@ -379,6 +382,7 @@ Namespace Loconet
                         ' A failed or timed-out write completes the task with False, and no echo
                         ' wait happens.
                         _objTxRxSync.EchoeReceived = False
+                        _objTxRxSync.AssertedPacket = Nothing
                         ' Notify client
                         If objPacket.OnTxComplete IsNot Nothing Then
                             objPacket.OnTxComplete()
