@@ -1,4 +1,3 @@
-Imports RRAutoLib.StateMachines
 
 Namespace Loconet
 

@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports RRAutoLib.StateMachines
 
 Namespace Loconet
 
